@@ -1,0 +1,9 @@
+Namespace SelteRen
+Public Module SelteRen_CommonConst
+    ''' <summary>
+    ''' The waiting form's link label shows this same address.
+    ''' </summary>
+    Public Const SelteRenDomain As String = "www.selteren.com"
+
+End Module
+End Namespace

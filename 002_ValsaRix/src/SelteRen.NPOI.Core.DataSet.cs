@@ -1,0 +1,199 @@
+using System.Collections.Generic;
+using System.Data;
+using System.IO;
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using NPOI.SS.Formula;
+using NPOI.SS.UserModel;
+using NPOI.SS.Util;
+using NPOI.XSSF.UserModel;
+using static Microsoft.VisualBasic.Strings;
+namespace ValsaRix
+{
+	/// <summary>
+	/// Exports each DataTable to its own sheet of one .xlsx file.
+	/// </summary>
+	static class DatasetConverters
+	{
+		/// <summary>
+		/// ListLinksHeader names the column whose values are List&lt;string&gt; of file paths;
+		/// LastRowIsFooter styles the last data row as a footer.
+		/// </summary>
+		public static void ExportDataSetToExcel2007(DataSet MySet, bool LastRowIsFooter, string ListLinksHeader, string OutPutPath)
+		{
+			//Create workbook
+			IWorkbook Workbook = new XSSFWorkbook();
+			//Create sheet for each datatable
+
+			foreach (DataTable dt in MySet.Tables)
+			{
+				ISheet Sheet = Workbook.CreateSheet(dt.TableName);
+
+				//Header Settings
+				int RowCount = 0;
+				//Header Cell Style
+				XSSFCellStyle HeaderStyle = (XSSFCellStyle)Workbook.CreateCellStyle();
+				// Fill colours are indexed palette entries.
+				HeaderStyle.FillForegroundColor = 44;
+				HeaderStyle.FillPattern = FillPattern.SolidForeground;
+				HeaderStyle.Alignment = HorizontalAlignment.Center;
+				HeaderStyle.VerticalAlignment = VerticalAlignment.Center;
+				HeaderStyle.BorderRight = BorderStyle.Thin;
+				HeaderStyle.BorderLeft = BorderStyle.Thin;
+				HeaderStyle.BorderBottom = BorderStyle.Medium;
+				HeaderStyle.BorderTop = BorderStyle.Medium;
+
+				//create Header Row
+				IRow HeaderRow = Sheet.CreateRow(RowCount);
+				RowCount++;
+				//Add Headers to first row
+
+				int loopTo = dt.Columns.Count - 1;
+				for (int col = 0; col <= loopTo; col++)
+				{
+					DataColumn column = dt.Columns[col];
+					ICell headercell = HeaderRow.CreateCell(column.Ordinal);
+					headercell.SetCellValue(column.ColumnName);
+					headercell.CellStyle = HeaderStyle;
+				}
+
+				//BodyCell Style
+				XSSFCellStyle CellStyle = (XSSFCellStyle)Workbook.CreateCellStyle();
+				CellStyle.FillPattern = FillPattern.NoFill;
+				CellStyle.Alignment = HorizontalAlignment.Center;
+				CellStyle.VerticalAlignment = VerticalAlignment.Center;
+				CellStyle.BorderRight = BorderStyle.Thin;
+				CellStyle.BorderLeft = BorderStyle.Thin;
+				CellStyle.BorderBottom = BorderStyle.Thin;
+				CellStyle.BorderTop = BorderStyle.Thin;
+				CellStyle.WrapText = true;
+
+				//Footer Style
+				XSSFCellStyle FooterStyle = (XSSFCellStyle)Workbook.CreateCellStyle();
+				FooterStyle.FillForegroundColor = 22;
+				FooterStyle.FillPattern = FillPattern.SolidForeground;
+				FooterStyle.Alignment = HorizontalAlignment.Center;
+				FooterStyle.VerticalAlignment = VerticalAlignment.Center;
+				FooterStyle.BorderRight = BorderStyle.Thin;
+				FooterStyle.BorderLeft = BorderStyle.Thin;
+				FooterStyle.BorderBottom = BorderStyle.Thin;
+				FooterStyle.BorderTop = BorderStyle.Thin;
+
+				// RowCount is the sheet-row offset: the header plus every extra link row added so
+				// far, so later tables rows shift down.
+				int loopTo1 = dt.Rows.Count - 1;
+				for (int drow = 0; drow <= loopTo1; drow++)
+				{
+					//Create a row for each datatable row
+
+					IRow DataRow = Sheet.CreateRow(drow + RowCount);
+					int RowIndex = drow + RowCount;
+					int MaxRowIndex = RowIndex;
+
+					//Filling all Cells in rows
+					int loopTo2 = dt.Columns.Count - 1;
+					for (int dcol = 0; dcol <= loopTo2; dcol++)
+					{
+						DataColumn column = dt.Columns[dcol];
+						var cell = DataRow.CreateCell(column.Ordinal);
+						cell.CellStyle = CellStyle;
+
+						//If it is the Hyperlinks field, which should be added to sheet
+						if (Operators.CompareString(dt.Columns[dcol].ColumnName, ListLinksHeader, false) == 0)
+						{
+							// Paths that do not exist on disk are skipped without a row, and if
+							// even the first path is missing, the cell stays typed Formula with no
+							// formula set.
+							List<string> HyperlinkList = dt.Rows[drow][dcol] as List<string>;
+							//Lists first element should now be added in same line
+							if (HyperlinkList != null && HyperlinkList.Count > 0)
+							{
+								cell.SetCellType(CellType.Formula);
+								int loopTo3 = HyperlinkList.Count - 1;
+								for (int i = 0; i <= loopTo3; i++)
+								{
+									string s = HyperlinkList[i];
+									if (File.Exists(s))
+									{
+										string Hyperlinkname = new FileInfo(s).Name;
+										if (i == 0)
+										{
+											// The link text is only the file name, while the
+											// target is the full path.
+											cell.SetCellFormula("HYPERLINK(" + '\u0022' + s + '\u0022' + "," + '\u0022' + Hyperlinkname + '\u0022' + ")");
+										}
+										else
+										{
+											//If its then saved in new row
+											RowCount++;
+											// Each further link gets its own row under the data
+											// row, with only the links column filled and the rest
+											// blank but bordered.
+											IRow NewRow = Sheet.CreateRow(drow + RowCount);
+											MaxRowIndex++;
+											string hyperlink = "HYPERLINK(" + '\u0022' + s + '\u0022' + "," + '\u0022' + Hyperlinkname + '\u0022' + ")";
+											for (int ncol = 0; ncol <= dt.Columns.Count - 1; ncol++)
+											{
+												ICell Newcell = NewRow.CreateCell(ncol);
+												Newcell.CellStyle = CellStyle;
+												NewRow.Height = 300;
+												if (ncol == column.Ordinal)
+												{
+													Newcell.SetCellFormula(hyperlink);
+												}
+												else
+												{
+													Newcell.SetCellType(CellType.Blank);
+												}
+											}
+
+										}
+									}
+								}
+							}
+							else
+							{
+								cell.SetCellType(CellType.Blank);
+							}
+						}
+						else
+						{
+							cell.SetCellValue(dt.Rows[drow][dcol].ToString());
+						}
+						//Footer Settings
+						if (LastRowIsFooter && drow ==dt.Rows.Count - 1)
+						{
+							cell.CellStyle = FooterStyle;
+						}
+					}
+					DataRow.Height = 300;
+					//Is Row is to be merged ?
+					if (RowIndex < MaxRowIndex)
+					{
+						//merging cells from RowIndex To MaxRowIndex
+						for (int mdcol = 0; mdcol <= dt.Columns.Count - 1; mdcol++)
+						{
+							if (Operators.CompareString(dt.Columns[mdcol].ColumnName, ListLinksHeader, false) != 0)
+							{
+								CellRangeAddress cr = new CellRangeAddress(RowIndex, MaxRowIndex, mdcol, mdcol);
+								Sheet.AddMergedRegion(cr);
+							}
+						}
+					}
+				}
+				// Runs on the whole workbook once per table, so the cached values of the HYPERLINK
+				// formulas are stored in the file.
+				BaseFormulaEvaluator.EvaluateAllFormulaCells(Workbook);
+				//Set autowidth for columns
+				for (int acol = 0; acol <= dt.Columns.Count - 1; acol++)
+				{
+					Sheet.AutoSizeColumn(acol);
+				}
+			}
+            // File.Create overwrites any existing file at OutPutPath.
+            FileStream outputStream = File.Create(OutPutPath);
+			Workbook.Write(outputStream);
+			outputStream.Close();
+		}
+	}
+}
