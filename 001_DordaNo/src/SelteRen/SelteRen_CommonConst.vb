@@ -1,5 +1,5 @@
 Namespace SelteRen
-Public Module SelteRen_CommonConst
+Partial Public Module SelteRen_CommonConst
     ''' <summary>
     ''' The waiting form's link label shows this same address.
     ''' </summary>
