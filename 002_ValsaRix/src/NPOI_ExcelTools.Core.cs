@@ -199,7 +199,7 @@ namespace ValsaRix
 					IFormulaEvaluator Evaluator = Sheet.Workbook.GetCreationHelper().CreateFormulaEvaluator();
 					CellValue Result = Evaluator.Evaluate(excelRow.GetCell(ColumnIndex));
 
-					switch (Result.CellType)
+					switch (Result?.CellType ?? CellType.Blank)
 					{
 						case CellType.String:
 							{

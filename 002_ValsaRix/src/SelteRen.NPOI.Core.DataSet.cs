@@ -13,7 +13,7 @@ namespace ValsaRix
 	/// <summary>
 	/// Exports each DataTable to its own sheet of one .xlsx file.
 	/// </summary>
-	static class DatasetConverters
+	public static class DatasetConverters
 	{
 		/// <summary>
 		/// ListLinksHeader names the column whose values are List&lt;string&gt; of file paths;
@@ -194,6 +194,33 @@ namespace ValsaRix
             FileStream outputStream = File.Create(OutPutPath);
 			Workbook.Write(outputStream);
 			outputStream.Close();
+		}
+
+		/// <summary>
+		/// Every row of cells becomes a data row (none is taken as a header) and every column a
+		/// text column; the table is named TableName. A null array gives null.
+		/// </summary>
+		public static DataTable ToDataTable(string[,] cells, string TableName)
+		{
+			if (cells == null)
+			{
+				return null;
+			}
+			DataTable dt = new DataTable(TableName);
+			for (int col = 0; col <= cells.GetLength(1) - 1; col++)
+			{
+				dt.Columns.Add();
+			}
+			for (int row = 0; row <= cells.GetLength(0) - 1; row++)
+			{
+				object[] values = new object[cells.GetLength(1)];
+				for (int col = 0; col <= cells.GetLength(1) - 1; col++)
+				{
+					values[col] = cells[row, col];
+				}
+				dt.Rows.Add(values);
+			}
+			return dt;
 		}
 	}
 }
