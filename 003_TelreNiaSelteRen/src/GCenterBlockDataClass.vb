@@ -335,7 +335,7 @@ Public Class GCenterBlockDataClass
                             If UseLayerFilter Then
                                 ' With the layer filter, the group name is prefixed by the
                                 ' layer's short name and " // ".
-                                GroupName = doc.Layers(LayerIndex).GetLayerInfos(Nothing).ShortName & " // " & GBlockDefData.Name
+                                GroupName = LayerInfos.GetLayerInfos(doc.Layers(LayerIndex), Nothing).ShortName & " // " & GBlockDefData.Name
                             Else
                                 GroupName = GBlockDefData.Name
                             End If

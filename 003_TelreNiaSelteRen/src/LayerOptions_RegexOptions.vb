@@ -29,7 +29,7 @@ Partial Public Class LayerInfos
     ''' The trailing lookahead skips text inside a "[...]" group; the next three patterns end the
     ''' same way.
     ''' </summary>
-    Public Property MaterialParameter As String = "^(?:.)*?(?:(?:\*)\s*(?<Material>(?:.)*?)\s*(?:\*))(?![^\[\]]*\])"
+    Public Property MaterialParameter As String = "(?:(?:\*)\s*(?<Material>(?:.)*?)\s*(?:\*))(?![^\[\]]*\])"
 
     Public Property MassParameter As String = "(?:(?:\()\s*(?<Mass>(?:\d)+(?:\.(?:\d)+)?)\s*(?:\)))(?![^\[\]]*\])"
 

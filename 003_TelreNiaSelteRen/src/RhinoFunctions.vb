@@ -234,7 +234,7 @@ Public Module RhinoFunctions
         Dim Pt As New Point3d(0, 0, 0)
         Pt += c.PointAtStart / 2
         Pt += c.PointAtEnd / 2
-        For i As Double = 1 / PointsCount To 1 - 1 / PointsCount Step 1 / PointsCount
+        For i As Double = 1 / PointsCount To 1 - 0.5 / PointsCount Step 1 / PointsCount
             Pt += c.PointAtNormalizedLength(i)
         Next
         Pt /= PointsCount
