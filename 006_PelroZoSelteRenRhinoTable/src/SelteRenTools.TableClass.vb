@@ -420,7 +420,7 @@ Partial Public Class TableClass
                 If gltl.OptionIndex() = optFontName Then
                     Dim fonts As List(Of String) = TableTools.GetWindowsFontNames()
                     FontName = Rhino.UI.Dialogs.ShowListBox("TableImport", "Please select a font", fonts, FontName)
-                    RenvaRel.SelteRen.RhinoFunctions.SetFontName(dimStyle, doc, FontName)
+                    TelreNia.SelteRen.RhinoFunctions.SetFontName(dimStyle, doc, FontName)
 
                 ElseIf gltl.OptionIndex() = optCorner Then
                     corner = gltl.GetSelectedEnumValue(Of CornerLocation)

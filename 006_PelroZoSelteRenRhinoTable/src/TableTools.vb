@@ -65,7 +65,7 @@ Public Class TableTools
     End Function
     Private Shared Function GetActualLastColumnNum(sheet As ISheet, Optional MaxLength As Integer = 200) As Integer
         Dim ans As Integer = 0
-        For i = 0 To GetActualLastRowNum(sheet, 200) - 1
+        For i = 0 To GetActualLastRowNum(sheet, 200)
             Try
                 Dim NPOIRow As IRow = sheet.GetRow(i)
                 ' LastCellNum is one past the last cell index, so ans is a column count. For
@@ -185,10 +185,10 @@ Public Class TableTools
             If WorkSheet Is Nothing Then Return Nothing
             ' SpreadSheetIndex is passed on ByRef, so the caller receives the sheet index the user
             ' picked.
-            Return GalleVo.SelteRen.DatasetConverters.ToDataTable(ReadExcelSheet(WorkSheet), WorkSheet.SheetName)
+            Return ValsaRix.DatasetConverters.ToDataTable(ReadExcelSheet(WorkSheet), WorkSheet.SheetName)
         End If
         If (String.Equals(My.Computer.FileSystem.GetFileInfo(Path).Extension, ".csv", StringComparison.InvariantCultureIgnoreCase)) Then
-            Return GalleVo.SelteRen.DatasetConverters.ToDataTable(ReadCSVFile(Path, Csv_Separator, Csv_ShowUISeparator), "Table")
+            Return ValsaRix.DatasetConverters.ToDataTable(ReadCSVFile(Path, Csv_Separator, Csv_ShowUISeparator), "Table")
         End If
         Return Nothing
     End Function
