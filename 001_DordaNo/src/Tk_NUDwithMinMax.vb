@@ -50,6 +50,7 @@ Public Class Tk_NUDwithMinMax
     End Sub
 
     Protected Overrides Sub UpdateEditText()
+        ChangingText = True
         Select Case Value
             Case Minimum
                 Me.TextAlign = HorizontalAlignment.Center

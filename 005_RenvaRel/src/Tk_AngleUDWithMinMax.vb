@@ -19,7 +19,7 @@ Public Class Tk_AngleUDWithMinMax
         End Set
     End Property
 
-    Protected Overrides Sub IsChangingValue() Handles Me.ValueChanged
+    Protected Overrides Sub IsChangingValue()
         If Me.Value = 360 Then Me.Value = 0
         If Me.Value = -360 Then Me.Value = 0
         If Not Me.ValueChangedByCode Then Me.OnValueChangedByUser()

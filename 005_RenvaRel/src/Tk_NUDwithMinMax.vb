@@ -48,6 +48,7 @@ Public Class Tk_NUDwithMinMax
     End Sub
 
     Protected Overrides Sub UpdateEditText()
+        ChangingText = True
         ' A value equal to a limit shows its sentinel text, centred.
         Select Case Value
             Case Minimum

@@ -57,6 +57,7 @@ Public Module SelteRen_DotNetExtensions
     ''' On failure it returns Nothing (the default of T) after a message box, unless Silent is set
     ''' or ErrorMessage is empty. NullNamingConvention keeps member names as they are.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function Deserialize(Of T)(toDeserialize As String,
                                       Optional ErrorMessage As String = "Impossible to read the data",
                                       Optional Silent As Boolean = False,
@@ -95,6 +96,7 @@ Public Module SelteRen_DotNetExtensions
     ''' <summary>
     ''' Serializer exceptions are not caught. A mode outside the enum returns an empty string.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function Serialize(Of T)(toSerialize As T,
                                     Optional mode As SerializationType = SerializationType.xml) As String
         Dim Result As String = ""
@@ -132,6 +134,7 @@ Public Module SelteRen_DotNetExtensions
     ''' <summary>
     ''' True if any listed color is within Tolerance; an empty list gives False.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function IsCloseTo(Color0 As Color, colors As List(Of Color), Tolerance As Double) As Boolean
         For Each otherColor In colors
             If IsCloseTo(otherColor, Color0, Tolerance) Then Return True
@@ -140,6 +143,7 @@ Public Module SelteRen_DotNetExtensions
         Return False
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetContrastColor(ByVal clr As System.Drawing.Color) As System.Drawing.Color
         ' ToWin32 puts red in the low byte and blue in bits 16-23. All three channels are treated
         ' alike below, so the order does not affect the result.
