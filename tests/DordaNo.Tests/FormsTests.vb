@@ -1,6 +1,3 @@
-Imports DordaNo
-Imports Xunit
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class FormsTests

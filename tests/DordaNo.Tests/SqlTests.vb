@@ -1,6 +1,3 @@
-Imports DordaNo.SelteRen
-Imports Xunit
-
 Public Class SqlTests
 
     <Fact>

@@ -1,6 +1,3 @@
-Imports GalleVo
-Imports Xunit
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class FormsTests

@@ -1,6 +1,3 @@
-Imports GalleVo.SelteRen
-Imports Xunit
-
 Public Class HelpersTests
 
     <Fact>

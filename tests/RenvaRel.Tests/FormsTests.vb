@@ -1,6 +1,3 @@
-Imports RenvaRel
-Imports Xunit
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class FormsTests

@@ -1,6 +1,3 @@
-Imports RenvaRel.SelteRen
-Imports Xunit
-
 Public Class HelpersTests
 
     <Fact>

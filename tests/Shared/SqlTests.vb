@@ -1,6 +1,7 @@
-Imports RenvaRel.SelteRen
-Imports Xunit
-
+''' <summary>
+''' The SQL job of 004 and 005, whose SelteRen_SqlConnexion copies answer alike: linked into both
+''' test projects, each importing its own part's SelteRen namespace.
+''' </summary>
 Public Class SqlTests
 
     <Fact>
@@ -8,10 +9,11 @@ Public Class SqlTests
         Dim env = Function(n As String) Environment.GetEnvironmentVariable("SELTEREN_TEST_DB_" & n)
         Dim sql As New SelteRen_SqlConnexion(env("NAME"), env("HOST"), env("USER"), env("PASSWORD"))
         Dim err As String = ""
-        sql.WriteDataBase("DROP TABLE IF EXISTS renvarel_t", True)
-        sql.WriteDataBase("CREATE TABLE renvarel_t (name VARCHAR(9), ok BOOL, d DATETIME)", True)
-        Assert.Equal(2, sql.WriteDataBase("INSERT INTO renvarel_t VALUES ('a', 1, '2024-01-02 03:04:05'), ('b', 0, '2025-06-07')", True))
-        Const q As String = "SELECT * FROM renvarel_t ORDER BY name"
+        Dim t As String = GetType(SqlTests).Assembly.GetName().Name.Replace(".", "_")
+        sql.WriteDataBase("DROP TABLE IF EXISTS " & t, True)
+        sql.WriteDataBase("CREATE TABLE " & t & " (name VARCHAR(9), ok BOOL, d DATETIME)", True)
+        Assert.Equal(2, sql.WriteDataBase("INSERT INTO " & t & " VALUES ('a', 1, '2024-01-02 03:04:05'), ('b', 0, '2025-06-07')", True))
+        Dim q As String = "SELECT * FROM " & t & " ORDER BY name"
         Assert.Equal({"a", "b"}, sql.ReadDataBase(q, "name", err))
         Assert.Equal({True, False}, sql.ReadDataBaseBool(q, "ok", err))
         Assert.Equal({#2024-01-02 03:04:05#, #2025-06-07#}, sql.ReadDataBaseDate(q, "d", err))
@@ -25,8 +27,8 @@ Public Class SqlTests
         err = "before"
         Assert.Empty(sql.ReadDataBaseDate(q, "nope", err))
         Assert.StartsWith(vbCrLf & "Error with SQL function ReadDatabaseDate(): ", err)
-        Assert.Equal(0, sql.WriteDataBase("INSERT INTO renvarel_t (nope) VALUES (1)", True))
-        sql.WriteDataBase("DROP TABLE renvarel_t", True)
+        Assert.Equal(0, sql.WriteDataBase("INSERT INTO " & t & " (nope) VALUES (1)", True))
+        sql.WriteDataBase("DROP TABLE " & t, True)
     End Sub
 
 End Class
