@@ -26,11 +26,9 @@ namespace Rhino.Display
 
     public class RhinoViewport
     {
-        Plane cplane = Plane.WorldXY;
         internal RhinoViewport() { }
-        /// <summary>World XY unless set.</summary>
-        public Plane ConstructionPlane() => cplane;
-        public void SetConstructionPlane(Plane plane) { cplane = plane; }
+        /// <summary>World XY (the stand-in's views are never turned).</summary>
+        public Plane ConstructionPlane() => Plane.WorldXY;
         /// <summary>Client pixel (400 + X, 300 - Y).</summary>
         public Point2d WorldToClient(Point3d worldPoint) => new Point2d(400 + worldPoint.X, 300 - worldPoint.Y);
     }

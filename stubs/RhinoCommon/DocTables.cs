@@ -104,9 +104,8 @@ namespace Rhino.DocObjects.Tables
         public int Count => layers.Count;
         public Layer this[int index] => layers[index];
 
-        /// <summary>Layer 0 ("Default") unless another index is set.</summary>
-        public int CurrentLayerIndex { get; set; }
-        public Layer CurrentLayer => layers[CurrentLayerIndex];
+        /// <summary>Layer 0 ("Default"): nothing changes the current layer.</summary>
+        public Layer CurrentLayer => layers[0];
 
         /// <summary>Adds a copy (name, colour, parent); returns its index, or -1 when the name is empty or taken under that parent.</summary>
         public int Add(Layer layer)

@@ -2,8 +2,8 @@
 // from the callers in 003 and 006.
 // The stand-in's font metric is fixed: a text is 0.6 * TextHeight wide per character and
 // TextHeight tall, whatever the font. In the text's plane the style's horizontal alignment puts
-// that box at x 0..w (Left), -w/2..w/2 (Center) or -w..0 (Right), and the vertical alignment at
-// y 0..h (Bottom, BottomOfBoundingBox), -h/2..h/2 (Middle) or -h..0 (Top).
+// that box at x 0..w (Left) or -w/2..w/2 (Center), and the vertical alignment (Bottom,
+// BottomOfBoundingBox) at y 0..h.
 using System;
 using System.Collections.Generic;
 using Rhino.DocObjects;
@@ -14,8 +14,8 @@ namespace Rhino.DocObjects
     [Flags]
     public enum ObjectType { None = 0, Point = 1, Curve = 2, Brep = 4, Mesh = 8, Annotation = 16, InstanceReference = 32 }
 
-    public enum TextHorizontalAlignment { Left, Center, Right }
-    public enum TextVerticalAlignment { Top, Middle, Bottom, BottomOfBoundingBox }
+    public enum TextHorizontalAlignment { Left, Center }
+    public enum TextVerticalAlignment { Bottom, BottomOfBoundingBox }
 
     public class Font
     {
@@ -68,7 +68,6 @@ namespace Rhino.Geometry
         /// <summary>Height and alignments as read from the style when the text was made.</summary>
         public double TextHeight { get; set; } = 1;
         internal TextHorizontalAlignment HorizontalAlignment;
-        internal TextVerticalAlignment VerticalAlignment;
 
         /// <summary>A text in plane using the style's height and alignments, turned by rotationRadians about the plane's Z.</summary>
         public static TextEntity Create(string text, Plane plane, DimensionStyle style, bool wrapped, double rectWidth, double rotationRadians)
@@ -82,7 +81,7 @@ namespace Rhino.Geometry
             return new TextEntity
             {
                 PlainText = text ?? "", Plane = plane, DimensionStyle = style, TextHeight = style.TextHeight,
-                HorizontalAlignment = style.TextHorizontalAlignment, VerticalAlignment = style.TextVerticalAlignment
+                HorizontalAlignment = style.TextHorizontalAlignment
             };
         }
 
@@ -92,8 +91,7 @@ namespace Rhino.Geometry
         internal override IEnumerable<Point3d> SpanPoints()
         {
             double w = 0.6 * TextHeight * PlainText.Length, h = TextHeight;
-            double x0 = HorizontalAlignment == TextHorizontalAlignment.Center ? -w / 2 : HorizontalAlignment == TextHorizontalAlignment.Right ? -w : 0;
-            double y0 = VerticalAlignment == TextVerticalAlignment.Middle ? -h / 2 : VerticalAlignment == TextVerticalAlignment.Top ? -h : 0;
+            double x0 = HorizontalAlignment == TextHorizontalAlignment.Center ? -w / 2 : 0, y0 = 0;
             yield return Plane.PointAt(x0, y0);
             yield return Plane.PointAt(x0 + w, y0);
             yield return Plane.PointAt(x0 + w, y0 + h);

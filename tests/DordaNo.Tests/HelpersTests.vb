@@ -9,7 +9,7 @@ Public Class HelpersTests
         Assert.Equal(2, html.Split({"src=""data:image/jpeg;base64,"}, StringSplitOptions.None).Length - 1)
         Assert.Contains("<span class=""caption simple-caption"">" & vbCrLf & "<p>first</p>", html)
         Assert.Contains("caption no-caption", html)
-        Assert.Contains("class=""box wide""", html)
+        Assert.Contains("class=""box Wide""", html)
         html = New List(Of Image) From {New Bitmap(4, 4)}.GetHtmlGalleryFromImages(Nothing, False, HtmlGalleryOption.FourColumns)
         Assert.StartsWith("<div id=""mainwrapper"">", html)
         Assert.Contains("class=""box FourColumns""", html)

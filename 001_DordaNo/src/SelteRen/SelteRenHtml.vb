@@ -86,7 +86,7 @@ Public Module SelteRenHtml
         Dim box_mode = "box"
         Select Case mode
             Case HtmlGalleryOption.Wide
-                box_mode = "box wide"
+                box_mode = "box Wide"
             Case HtmlGalleryOption.TwoColumns
                 box_mode = "box TwoColumns"
             Case HtmlGalleryOption.ThreeColumns
