@@ -1,6 +1,3 @@
-' The Rhino stand-in's document and command line (the console) are shared by every test.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' Job 28: TableTools reads .csv, .xlsx and .xls files into a DataTable and lists the font names.
 ''' The files are written here with NPOI.

@@ -1,6 +1,3 @@
-' ActiveDoc and the console are shared by every test: run the tests one after the other.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' A new stand-in document per test, and the console input/output around a call.
 ''' </summary>

@@ -1,6 +1,5 @@
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
-Public Class FormsTests
+''' <summary>The waiting form of 001 and 004, whose copies answer alike: linked into both test projects.</summary>
+Public Class WaitingFormTests
 
     <Fact>
     Public Sub WaitingForm_EachStepAdvancesTheBar()
