@@ -1,15 +1,6 @@
 Partial Public Class HelpersTests
 
     <Fact>
-    Public Sub Serialize_XmlAndYamlRoundTrip_SilentFailureGivesNothing()
-        Dim data As New List(Of String) From {"x", "y"}
-        For Each mode In {SerializationType.xml, SerializationType.yaml}
-            Assert.Equal(data, data.Serialize(mode).Deserialize(Of List(Of String))(mode:=mode))
-            Assert.Null("[: not {valid".Deserialize(Of List(Of String))(Silent:=True, mode:=mode))
-        Next
-    End Sub
-
-    <Fact>
     Public Sub AboutMessage_HeaderLinesApiAndChangelogExtract()
         Dim info As New ApplicationServices.AssemblyInfo(GetType(HelpersTests).Assembly)
         Dim log = IO.Path.GetTempFileName()

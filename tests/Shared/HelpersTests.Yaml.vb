@@ -1,3 +1,4 @@
+''' <summary>The XML and YAML serialization of 001 and 004, whose copies answer alike: linked into both test projects.</summary>
 Partial Public Class HelpersTests
 
     <Fact>
