@@ -1,6 +1,7 @@
 ''' <summary>
-''' The SQL job of 004 and 005, whose SelteRen_SqlConnexion copies answer alike: linked into both
-''' test projects, each importing its own part's SelteRen namespace.
+''' The SQL job of 001, 004 and 005: linked into the three test projects, each importing its own
+''' part's SelteRen namespace. 001's WriteDataBase always opens a message box on error, so its
+''' error path is left out there (DORDANO is defined in 001's test project).
 ''' </summary>
 Public Class SqlTests
 
@@ -9,6 +10,9 @@ Public Class SqlTests
         Dim env = Function(n As String) Environment.GetEnvironmentVariable("SELTEREN_TEST_DB_" & n)
         Dim sql As New SelteRen_SqlConnexion(env("NAME"), env("HOST"), env("USER"), env("PASSWORD"))
         Dim err As String = ""
+        ' Checked first: a failing WriteDataBase in 001 opens a message box.
+        sql.ReadDataBase("SELECT 1 AS one", "one", err)
+        Assert.True(err = "", err)
         Dim t As String = GetType(SqlTests).Assembly.GetName().Name.Replace(".", "_")
         sql.WriteDataBase("DROP TABLE IF EXISTS " & t, True)
         sql.WriteDataBase("CREATE TABLE " & t & " (name VARCHAR(9), ok BOOL, d DATETIME)", True)
@@ -27,7 +31,9 @@ Public Class SqlTests
         err = "before"
         Assert.Empty(sql.ReadDataBaseDate(q, "nope", err))
         Assert.StartsWith(vbCrLf & "Error with SQL function ReadDatabaseDate(): ", err)
+#If Not DORDANO Then
         Assert.Equal(0, sql.WriteDataBase("INSERT INTO " & t & " (nope) VALUES (1)", True))
+#End If
         sql.WriteDataBase("DROP TABLE " & t, True)
     End Sub
 

@@ -1,3 +1,7 @@
+''' <summary>
+''' The ListBoxForm of 001 and 005: linked into both test projects. The copies differ only in the
+''' text left when the form closes with nothing selected (DORDANO is defined in 001's test project).
+''' </summary>
 Public Class FormsTests
 
     <Fact>
@@ -24,7 +28,11 @@ Public Class FormsTests
         form.ListBoxAttr_DoubleClick(Nothing, EventArgs.Empty)
         Assert.False(form.IsDisposed)
         form.Close()
+#If DORDANO Then
+        Assert.Equal("", form.SelectedItem)
+#Else
         Assert.Equal("No Attribute Selected", form.SelectedItem)
+#End If
         Assert.False(form.ValidResult)
     End Sub
 
