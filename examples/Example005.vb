@@ -5,7 +5,12 @@ Imports RenvaRel
 ''' </summary>
 Module Example005
     Function Run(args As String()) As Integer
-        Dim box As New Tk_AngleUDWithMinMax With {.Location = New Point(10, 10), .Width = 120}
+        ' Wrapped in BeginInit/EndInit as a form designer does, so the box shows its text at start.
+        Dim box As New Tk_AngleUDWithMinMax
+        box.BeginInit()
+        box.Location = New Point(10, 10)
+        box.Width = 120
+        box.EndInit()
         If args.Length > 0 Then box.SetValue(Double.Parse(args(0), Globalization.CultureInfo.InvariantCulture))
         Dim form As New Form With {.Text = "Angle", .ClientSize = New Size(140, 40)}
         form.Controls.Add(box)

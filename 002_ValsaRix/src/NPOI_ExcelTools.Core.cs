@@ -116,7 +116,7 @@ namespace ValsaRix
 			int loopTo = Values.Count - 1;
 			for (int col = 0; col <= loopTo; col++)
 			{
-				cell = row.GetCell(col) ?? row.CreateCell(col, CellType.String);
+				cell = row.GetCell(col) ?? row.CreateCell(col);
 				// Only empty or blank cells are written unless SkipCellsWithContent is false;
 				// numbers and formulas are left as they are.
 				if (!SkipCellsWithContent || (cell.CellType == CellType.String && cell.StringCellValue == "") || cell.CellType == CellType.Blank)

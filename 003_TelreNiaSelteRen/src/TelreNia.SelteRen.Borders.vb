@@ -516,13 +516,13 @@ Public Class SelteRen_BorderDetection
 #Region "Props"
 		Public Property FirstAngularTestLine As Rhino.Geometry.Curve
 		Public Property FirstAngularTestLine_Splitted As Rhino.Geometry.Curve
-		Public Property FirstAngularTestLine_Intersection As Rhino.Geometry.Point3d
+		Public Property FirstAngularTestLine_Intersection As Rhino.Geometry.Point3d = Rhino.Geometry.Point3d.Unset
 		Public Property FirstAngularTestLine_IntersectingObject As Rhino.DocObjects.CurveObject = Nothing
 
 		Public Property ReflectedLine As Rhino.Geometry.Curve = Nothing
 
 		Public Property ReflectedLine_Splitted As Rhino.Geometry.Curve
-		Public Property ReflectedLine_Insersection As Rhino.Geometry.Point3d
+		Public Property ReflectedLine_Insersection As Rhino.Geometry.Point3d = Rhino.Geometry.Point3d.Unset
 		Public Property ReflectedLine_SecondaryObject As Rhino.DocObjects.CurveObject = Nothing
 #End Region
 

@@ -403,7 +403,7 @@ Partial Public Class TableClass
         Dim OptionFontHeight As New OptionDouble(FontHeight, True, 0.001)
         gltl.AddOptionDouble("FontHeight", OptionFontHeight, "Enter a font height")
         Dim optCorner As Integer = gltl.AddOptionEnumList(Of CornerLocation)("Corner", CornerLocation.UpperLeft)
-        Dim optTitle As Integer = gltl.AddOptionEnumList(Of TableClass.TitleRowOpt)("TitleRow", TableClass.TitleRowOpt.None)
+        Dim optTitle As Integer = gltl.AddOptionEnumList(Of TableClass.TitleRowOpt)("TitleRow", TitleRowOpt)
         Dim optFontName As Integer = gltl.AddOption("Font")
 
         gltl.SetCommandPrompt("TableLocation")

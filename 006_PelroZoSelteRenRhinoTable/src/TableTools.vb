@@ -45,9 +45,9 @@ Public Class TableTools
         Dim ans As Integer = 0
         Dim EmptyRow As Boolean
 
-        ' The bound is inclusive and counts only physical rows, so at most MaxLength + 1 rows are
-        ' scanned. Returns the index of the last filled row, or 0 when none is found.
-        For i = 0 To Math.Min(sheet.PhysicalNumberOfRows - 1, MaxLength)
+        ' The bound is inclusive, so at most MaxLength + 1 rows are scanned. Returns the index of
+        ' the last filled row, or 0 when none is found.
+        For i = 0 To Math.Min(sheet.LastRowNum, MaxLength)
             Dim NPOIRow As IRow = sheet.GetRow(i)
             If NPOIRow IsNot Nothing Then
                 EmptyRow = True
@@ -99,7 +99,7 @@ Public Class TableTools
                                 ' NumericCellValue throws when a formula's cached result is text,
                                 ' so the string value is tried next and any further failure is
                                 ' ignored.
-                                sheet.Workbook.GetCreationHelper().CreateFormulaEvaluator().Evaluate(cel)
+                                sheet.Workbook.GetCreationHelper().CreateFormulaEvaluator().EvaluateFormulaCell(cel)
                                 Try
                                     If cel.NumericCellValue.ToString <> "" AndAlso j > LastFilledColumn Then LastFilledColumn = j
                                 Catch ex As Exception
@@ -138,7 +138,7 @@ Public Class TableTools
                             Case CellType.Numeric
                                 ans(Row, Col) = tempCell.NumericCellValue.ToString
                             Case CellType.Formula
-                                sheet.Workbook.GetCreationHelper().CreateFormulaEvaluator().Evaluate(tempCell)
+                                sheet.Workbook.GetCreationHelper().CreateFormulaEvaluator().EvaluateFormulaCell(tempCell)
                                 Try
                                     Try
                                         ' The Double is converted to text implicitly when stored.

@@ -19,9 +19,10 @@ Public Class TableToolsTests
         Return p
     End Function
 
-    ''' <summary>Writes rows of strings, numbers and "=" formulas; Nothing leaves the cell out.</summary>
+    ''' <summary>Writes rows of strings, numbers and "=" formulas; Nothing leaves the row or cell out.</summary>
     Private Shared Sub Fill(sheet As ISheet, ParamArray rows As Object()())
         For i = 0 To rows.Length - 1
+            If rows(i) Is Nothing Then Continue For
             Dim row = sheet.CreateRow(i)
             For j = 0 To rows(i).Length - 1
                 Dim v = rows(i)(j)
@@ -53,12 +54,11 @@ Public Class TableToolsTests
     End Sub
 
     <Fact>
-    Public Sub ReadTableFile_Xlsx_NumbersFormulasAndTrailingEmptyColumnsDropped()
+    Public Sub ReadTableFile_Xlsx_NumbersUnevaluatedFormulasAndTrailingEmptyColumnsDropped()
         Dim wb As New XSSFWorkbook()
         Dim sh = wb.CreateSheet("Parts")
         Fill(sh, {"Name", "Qty", "Total", ""}, {"Bolt", 4.0, "=B2*2.5", ""}, {"Nut", Nothing, "=A3&""s"""})
         sh.GetRow(0).CreateCell(4) ' a blank cell further right
-        XSSFFormulaEvaluator.EvaluateAllFormulaCells(wb)
         Dim index = -1
         Dim t = TableTools.ReadTableFile(Save(wb, "t.xlsx"), SpreadSheetIndex:=index)
         Assert.Equal("Parts", t.TableName)
@@ -68,10 +68,17 @@ Public Class TableToolsTests
     <Fact>
     Public Sub ReadTableFile_Xls()
         Dim wb As New HSSFWorkbook()
-        Fill(wb.CreateSheet("Old"), {"a", "b"}, {"c", 1.0, "wide last row"})
+        Fill(wb.CreateSheet("Old"), {"a", "b"}, {"c", 20.5, "=B2*2", "wide last row"})
         Dim t = TableTools.ReadTableFile(Save(wb, "t.xls"))
         Assert.Equal("Old", t.TableName)
-        Assert.Equal("a;b; |c;1;wide last row", Cells(t))
+        Assert.Equal("a;b; ; |c;20.5;41;wide last row", Cells(t))
+    End Sub
+
+    <Fact>
+    Public Sub ReadTableFile_EmptyRowInTheMiddle_RowsAfterItKept()
+        Dim wb As New XSSFWorkbook()
+        Fill(wb.CreateSheet("Gap"), {"a", "b"}, {1.0, 2.0}, {3.0, 4.0}, Nothing, {5.0, 6.0}, {7.0, 8.0})
+        Assert.Equal("a;b|1;2|3;4| ; |5;6|7;8", Cells(TableTools.ReadTableFile(Save(wb, "gap.xlsx"))))
     End Sub
 
     <Fact>

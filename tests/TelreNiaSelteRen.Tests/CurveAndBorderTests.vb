@@ -63,6 +63,21 @@ Public Class CurveAndBorderTests
     End Sub
 
     <Fact>
+    Public Sub DetectWalls_RaysThatHitNothingAddNoPointAtTheOrigin()
+        ' A room with a corner on the origin and a door gap in its right wall.
+        Dim doc = NewDoc()
+        AddLine(doc, 0, 0, 20, 0)
+        AddLine(doc, 10, 0, 10, 10)
+        AddLine(doc, 10, 10, 20, 10)
+        AddLine(doc, 20, 0, 20, 4)
+        AddLine(doc, 20, 6, 20, 10)
+        Dim result = SelteRen_BorderDetection.DetectWalls(doc, Pt(15, 5), 2, 1000, 0.001)
+        Dim border = result.GetPolyline(0.001)
+        Assert.Equal(TrustLevel.Medium, result.DetectionTrustLevel)
+        Assert.Equal(100, Brep.CreatePlanarBreps(border, 0.001)(0).GetArea(), 6)
+    End Sub
+
+    <Fact>
     Public Sub BorderDetection_PreviewFollowsTheGetPoint()
         Dim doc = NewDoc()
         AddRoom(doc, False)

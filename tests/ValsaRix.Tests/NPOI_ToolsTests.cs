@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
 using NPOI.XSSF.UserModel;
 using Xunit;
@@ -72,6 +73,11 @@ namespace ValsaRix.Tests
 
 			NPOI_Tools.FillRow(r, new List<string> { "a {0}" }, "m", false);
 			Assert.Equal("a m", r.GetCell(0).StringCellValue);
+
+			// The cells of a new .xls row are made blank, then filled.
+			IRow x = new HSSFWorkbook().CreateSheet("S").CreateRow(0);
+			NPOI_Tools.FillRow(x, new List<string> { "Flow", "{0}/h", null, "t [{0}]" }, "kg");
+			Assert.Equal(new[] { "Flow", "kg/h", "", "t [kg]" }, x.Cells.ConvertAll(c => c.StringCellValue));
 		}
 
 		[Fact]
