@@ -29,8 +29,8 @@ namespace ValsaRix
 		}
 		/// <summary>
 		/// Returns false when the name is absent or covers no cells; on true, rslt holds the sheet,
-		/// first and last rows and the top-left cell. With a SheetName, the last matching name
-		/// wins.
+		/// first and last rows and the top-left cell (null where the row was never created). With a
+		/// SheetName, the last matching name wins.
 		/// </summary>
 		public static bool GetNamedRangeInfo(IWorkbook Workbook, string RangeName, ref NamedRangeinfo rslt, string SheetName = "")
 		{
@@ -86,8 +86,7 @@ namespace ValsaRix
 				LeftColIndex = Math.Min(LeftColIndex, c.Col);
 			}
 
-			// GetRow returns null for a row never created, and the GetCell after it would then
-			// throw.
+			// GetRow returns null for a row never created; FirstRow and FirstCell are then null.
 			rslt.FirstRow = rslt.Sheet.GetRow(TopRowIndex);
 			// A whole-row reference can give column -1; it is mapped to column 0 so GetCell gets a
 			// valid index.
@@ -95,7 +94,7 @@ namespace ValsaRix
 			{
 				LeftColIndex = 0;
 			}
-			rslt.FirstCell = rslt.FirstRow.GetCell(LeftColIndex);
+			rslt.FirstCell = rslt.FirstRow?.GetCell(LeftColIndex);
 			rslt.LastRow = rslt.Sheet.GetRow(BottomRowIndex);
 			GetNamedRangeInfoRet = true;
 			return GetNamedRangeInfoRet;

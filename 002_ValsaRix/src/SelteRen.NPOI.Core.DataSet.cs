@@ -191,9 +191,11 @@ namespace ValsaRix
 				}
 			}
             // File.Create overwrites any existing file at OutPutPath.
-            FileStream outputStream = File.Create(OutPutPath);
-			Workbook.Write(outputStream);
-			outputStream.Close();
+            using (FileStream outputStream = File.Create(OutPutPath))
+			{
+				Workbook.Write(outputStream);
+				outputStream.Close();
+			}
 		}
 
 		/// <summary>

@@ -118,15 +118,15 @@ Public Class MaterialList
     ''' <param name="NewMaterial">The new material to add.</param>
     ''' <param name="OverwriteExisting">Specifies whether to overwrite an existing material if it exists.</param>
     Public Sub AddMaterial(NewMaterial As SelteRenMaterial, OverwriteExisting As Boolean)
-        ' Contains uses reference equality because Equals isn't overridden, so a new instance
-        ' with an existing name is added as a second entry. OverwriteExisting only matters
-        ' when the same instance is passed again.
-        If Not Me.Contains(NewMaterial) Then
+        ' An existing material is found by its English name, so a new instance with that name
+        ' replaces it when OverwriteExisting is set, and is not added otherwise.
+        Dim ExistingMaterial As SelteRenMaterial = Me.Find(Function(m) m.EnglishName = NewMaterial.EnglishName)
+        If ExistingMaterial Is Nothing Then
             Me.Add(NewMaterial)
         Else
             If OverwriteExisting Then
                 ' Supprimer l'élément existant et ajouter le nouvel élément
-                Me.Remove(NewMaterial)
+                Me.Remove(ExistingMaterial)
                 ' Removing then adding moves the material to the end of the list.
                 Me.Add(NewMaterial)
             End If
@@ -254,9 +254,10 @@ Public Class SelteRenMaterial
 
     Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
         Dim otherMaterial As SelteRenMaterial = TryCast(obj, SelteRenMaterial)
-        ' Both names are joined before a case-insensitive compare, so ("Ab", "c") and ("a",
-        ' "Bc") compare equal.
-        Return String.Compare(Me.EnglishName & Me.LocalName, otherMaterial.EnglishName & otherMaterial.LocalName, True)
+        ' Case-insensitive, by English name, then by local name when the English names are equal.
+        Dim MyCompInt As Integer = String.Compare(Me.EnglishName, otherMaterial.EnglishName, True)
+        If MyCompInt = 0 Then MyCompInt = String.Compare(Me.LocalName, otherMaterial.LocalName, True)
+        Return MyCompInt
     End Function
 
 
@@ -264,7 +265,8 @@ Public Class SelteRenMaterial
         Dim t1 As SelteRenMaterial = TryCast(a, SelteRenMaterial)
         Dim t2 As SelteRenMaterial = TryCast(b, SelteRenMaterial)
         ' Compare the two objects
-        Dim MyCompInt As Integer = String.Compare(t1.EnglishName & t1.LocalName, t2.EnglishName & t2.LocalName, True)
+        Dim MyCompInt As Integer = String.Compare(t1.EnglishName, t2.EnglishName, True)
+        If MyCompInt = 0 Then MyCompInt = String.Compare(t1.LocalName, t2.LocalName, True)
         If MyCompInt = 0 Then
             Return 0
         ElseIf MyCompInt > 0 Then

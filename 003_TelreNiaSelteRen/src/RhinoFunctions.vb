@@ -130,7 +130,7 @@ Public Module RhinoFunctions
         If TypeOf (Obj) Is LinearDimensionObject Then Return RHAnnotationTypes.LinearDimensionObject
         If TypeOf (Obj) Is RadialDimensionObject Then Return RHAnnotationTypes.RadialDimensionObject
         If TypeOf (Obj) Is TextObject Then Return RHAnnotationTypes.TextObject
-        Return RHAnnotationTypes.AngularDimensionObject
+        Return RHAnnotationTypes.OtherObject
     End Function
 
     Public Function GetAnnotationType(Geom As GeometryBase) As RHAnnotationTypes
@@ -140,7 +140,7 @@ Public Module RhinoFunctions
         If TypeOf (Geom) Is LinearDimension Then Return RHAnnotationTypes.LinearDimensionObject
         If TypeOf (Geom) Is RadialDimension Then Return RHAnnotationTypes.RadialDimensionObject
         If TypeOf (Geom) Is TextEntity Then Return RHAnnotationTypes.TextObject
-        Return RHAnnotationTypes.AngularDimensionObject
+        Return RHAnnotationTypes.OtherObject
     End Function
 #End Region
 
@@ -537,7 +537,7 @@ Public Module RhinoFunctions
             saveFile.Filter = "Fichier Rhino|*.3dm"
             saveFile.FilterIndex = 1
             saveFile.Title = "Save As..."
-            saveFile.ShowDialog()
+            If saveFile.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return
             savePath = saveFile.FileName
         End If
 

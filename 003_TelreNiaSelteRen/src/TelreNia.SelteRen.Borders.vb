@@ -24,7 +24,7 @@ Public Class SelteRen_BorderDetection
 
 	Private CurrentPoint As Rhino.Geometry.Point3d
 	Private LastPoint As Rhino.Geometry.Point3d = Rhino.Geometry.Point3d.Unset
-	Private DelayTimer As System.Timers.Timer
+	Private DelayTimer As System.Windows.Forms.Timer
 	Private DelayTimerCount As Integer = 0
 	Private IsWallDetectionOnGoing As Boolean = False
 
@@ -45,16 +45,16 @@ Public Class SelteRen_BorderDetection
 	''' </summary>
 	Public Sub New()
 		doc = Rhino.RhinoDoc.ActiveDoc
-		DelayTimer = New System.Timers.Timer
+		DelayTimer = New System.Windows.Forms.Timer
 		DelayTimer.Interval = 10
 		DelayTimerCount = 0
-		AddHandler DelayTimer.Elapsed, AddressOf DelayTimerTick
+		AddHandler DelayTimer.Tick, AddressOf DelayTimerTick
 		DelayTimer.Start()
 	End Sub
 
 	''' <summary>
-	''' Elapsed comes from a System.Timers.Timer with no SynchronizingObject, so this runs on a
-	''' thread-pool thread, apart from the draw callbacks that read rslt.
+	''' Tick comes from a System.Windows.Forms.Timer, so this runs on the UI thread while it pumps
+	''' messages, between the draw callbacks that read rslt.
 	''' </summary>
 	Public Sub DelayTimerTick(sender As Object, e As EventArgs)
 		DelayTimerCount += 10
@@ -159,7 +159,8 @@ Public Class SelteRen_BorderDetection
 			DelayTimer.Start()
 		End If
 
-		' The circle radius equals the ray length, not the square searched for curves.
+		' The circle radius equals the ray length, which is also the half side of the square searched
+		' for curves.
 		e.Display.DrawCircle(New Rhino.Geometry.Circle(e.CurrentPoint, DetectionRange), Drawing.Color.WhiteSmoke, 1)
 
 		Try
@@ -178,7 +179,7 @@ Public Class SelteRen_BorderDetection
 		Dim Result As New WallDetectionResult(DetectionRange, TestedPoint)
 
 		'*** Create DetectionZone
-		Dim DetectionZone As New Rhino.Geometry.Rectangle3d(New Rhino.Geometry.Plane(Rhino.Geometry.Plane.WorldXY) With {.Origin = TestedPoint}, New Rhino.Geometry.Interval((-DetectionRange) / 2, DetectionRange / 2), New Rhino.Geometry.Interval((-DetectionRange) / 2, DetectionRange / 2))
+		Dim DetectionZone As New Rhino.Geometry.Rectangle3d(New Rhino.Geometry.Plane(Rhino.Geometry.Plane.WorldXY) With {.Origin = TestedPoint}, New Rhino.Geometry.Interval(-DetectionRange, DetectionRange), New Rhino.Geometry.Interval(-DetectionRange, DetectionRange))
 		Dim DetectionZone_Pl As Rhino.Geometry.Polyline = DetectionZone.ToPolyline
 
 		'Find intersections for reflexions
@@ -250,8 +251,9 @@ Public Class SelteRen_BorderDetection
 			End If
 		Next
 
-		' When the first hits found just one closed curve, the reflected rays are not traced.
-		If Result.DetectedCurveObjects_All.Count = 1 AndAlso Result.DetectedCurveObjects_All(0).CurveGeometry.IsClosed AndAlso Result.DetectedCurveObjects_All(0).CurveGeometry.Contains(TestedPoint, Rhino.Geometry.Plane.WorldXY, tolerance) Then
+		' When the first hits found just one closed curve around the point, the reflected rays are not
+		' traced.
+		If Result.DetectedCurveObjects_All.Count = 1 AndAlso Result.DetectedCurveObjects_All(0).CurveGeometry.IsClosed AndAlso Result.DetectedCurveObjects_All(0).CurveGeometry.Contains(TestedPoint, Rhino.Geometry.Plane.WorldXY, tolerance) = Rhino.Geometry.PointContainment.Inside Then
 			Return Result 'Quick return
 		End If
 

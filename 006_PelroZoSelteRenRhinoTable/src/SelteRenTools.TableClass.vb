@@ -419,7 +419,8 @@ Partial Public Class TableClass
 
                 If gltl.OptionIndex() = optFontName Then
                     Dim fonts As List(Of String) = TableTools.GetWindowsFontNames()
-                    FontName = Rhino.UI.Dialogs.ShowListBox("TableImport", "Please select a font", fonts, FontName)
+                    ' A cancelled list gives Nothing, which keeps the current font.
+                    FontName = If(Rhino.UI.Dialogs.ShowListBox("TableImport", "Please select a font", fonts, FontName), FontName)
                     TelreNia.SelteRen.RhinoFunctions.SetFontName(dimStyle, doc, FontName)
 
                 ElseIf gltl.OptionIndex() = optCorner Then

@@ -29,6 +29,8 @@ Public Class TableTools
             rows.AddRange(CsvReader.ReadFromStream(streamReader, opt))
         End Using
         '' writing
+        ' An empty file gives no table.
+        If rows.Count = 0 Then Return Nothing
         Dim ans(rows.Count - 1, rows(0).ColumnCount - 1) As String
         For i = 0 To rows.Count - 1
             For j = 0 To rows(i).ColumnCount - 1

@@ -128,8 +128,12 @@ Public Class TableClassTests
         Assert.Equal(TableClass.TitleRowOpt.Above, table.TitleRowMode)
         Assert.Equal(Fmt(-21, 0, 0, 13.5), Extents(table)) ' height 3, title above, still at the origin
 
-        Console.SetIn(New StringReader(vbLf))
+        ' A font list left with no font picked keeps the font.
+        Console.SetIn(New StringReader(String.Join(vbLf, "Font", "no such font", "")))
+        doc = NewDoc()
         Assert.Equal(Result.Cancel, TableClass.PreviewTable(height, fontName, Data(), doc, table, basePlane, TableClass.TitleRowOpt.None))
+        Assert.Equal(font, fontName)
+        Assert.Equal(font, doc.DimStyles.FindName("TableDimStyle0").Font.FaceName)
     End Sub
 
     <Fact>

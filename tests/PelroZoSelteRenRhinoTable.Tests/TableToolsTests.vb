@@ -51,6 +51,9 @@ Public Class TableToolsTests
         Dim t = TableTools.ReadTableFile(p, ";", True)
         Assert.Equal("Table", t.TableName)
         Assert.Equal("Name; ;Qty|Bolt;M6;4", Cells(t))
+
+        File.WriteAllText(p, "")
+        Assert.Null(TableTools.ReadTableFile(p, ";", False))
     End Sub
 
     <Fact>

@@ -17,9 +17,11 @@ Partial Public Class HelpersTests
         html = GetHtmlGalleryFromImages(New List(Of Image) From {New Bitmap(4, 4)}, Nothing, False, HtmlGalleryOption.FourColumns)
         Assert.StartsWith("<div id=""mainwrapper"">", html)
         Assert.Contains("class=""box FourColumns""", html)
-        html = GetHtmlGalleryFromPicturePaths(New List(Of String) From {"a.png"}, Nothing, False, 0)
+        html = GetHtmlGalleryFromPicturePaths(New List(Of String) From {"a.png", "R&D ""x"".png"}, New List(Of String) From {"", "<b>R&D</b>"}, False, 0)
         Assert.Contains("class=""box""", html)
         Assert.Contains("src=""a.png""", html)
+        Assert.Contains("src=""R&amp;D &quot;x&quot;.png""", html)
+        Assert.Contains("<p>&lt;b&gt;R&amp;D&lt;/b&gt;</p>", html)
         Assert.Equal("", GetHtmlGalleryFromPicturePaths(Nothing, Nothing, True))
     End Sub
 
@@ -55,6 +57,7 @@ Partial Public Class HelpersTests
         Assert.True(IsCloseTo(Color.Red, Color.FromArgb(255, 20, 0), 0.05))
         Assert.False(IsCloseTo(Color.Red, Color.Blue, 0.05))
         Assert.False(IsCloseTo(Color.Red, Color.Red, 0))
+        Assert.True(IsCloseTo(Color.FromArgb(255, 0, 8), Color.FromArgb(255, 8, 0), 0.05)) ' hues 358 and 2
         Assert.True(IsCloseTo(Color.Red, New List(Of Color) From {Color.Blue, Color.FromArgb(255, 20, 0)}, 0.05))
         Assert.False(IsCloseTo(Color.Red, New List(Of Color) From {Color.Blue}, 0.05))
         Assert.Equal(Color.White.ToArgb(), GetContrastColor(Color.FromArgb(128, 128, 128)).ToArgb())

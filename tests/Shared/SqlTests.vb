@@ -1,7 +1,6 @@
 ''' <summary>
 ''' The SQL job of 001, 004 and 005: linked into the three test projects, each importing its own
-''' part's SelteRen namespace. 001's WriteDataBase always opens a message box on error, so its
-''' error path is left out there (DORDANO is defined in 001's test project).
+''' part's SelteRen namespace.
 ''' </summary>
 Public Class SqlTests
 
@@ -10,7 +9,6 @@ Public Class SqlTests
         Dim env = Function(n As String) Environment.GetEnvironmentVariable("SELTEREN_TEST_DB_" & n)
         Dim sql As New SelteRen_SqlConnexion(env("NAME"), env("HOST"), env("USER"), env("PASSWORD"))
         Dim err As String = ""
-        ' Checked first: a failing WriteDataBase in 001 opens a message box.
         sql.ReadDataBase("SELECT 1 AS one", "one", err)
         Assert.True(err = "", err)
         Dim t As String = GetType(SqlTests).Assembly.GetName().Name.Replace(".", "_")
@@ -31,9 +29,19 @@ Public Class SqlTests
         err = "before"
         Assert.Empty(sql.ReadDataBaseDate(q, "nope", err))
         Assert.StartsWith(vbCrLf & "Error with SQL function ReadDatabaseDate(): ", err)
-#If Not DORDANO Then
         Assert.Equal(0, sql.WriteDataBase("INSERT INTO " & t & " (nope) VALUES (1)", True))
-#End If
+
+        ' A failed call gives its connection back: with a pool of one, each next call still gets it.
+        sql.ConnexionSql &= ";Max Pool Size=1"
+        sql.WriteDataBase("INSERT INTO " & t & " (nope) VALUES (1)", True)
+        err = ""
+        sql.ReadDataBase(q, "nope", err)
+        Assert.Contains("nope", err)
+        sql.ReadDataBaseBool(q, "nope", err)
+        Assert.Contains("nope", err)
+        sql.ReadDataBaseDate(q, "nope", err)
+        Assert.Contains("nope", err)
+        Assert.Equal({"a", "b"}, sql.ReadDataBase(q, "name", err))
         sql.WriteDataBase("DROP TABLE " & t, True)
     End Sub
 

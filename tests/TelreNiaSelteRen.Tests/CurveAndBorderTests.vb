@@ -60,6 +60,8 @@ Public Class CurveAndBorderTests
         Assert.Empty(far.DetectedCurveObjects_All)
         Assert.Null(far.GetPolyline(0.001))
         Assert.Equal(TrustLevel.Low, far.DetectionTrustLevel)
+        ' With a range of 12 the right wall, 10 away, is within reach of the rays.
+        Assert.NotEmpty(SelteRen_BorderDetection.DetectWalls(doc, Pt(20, 5), 2, 12, 0.001).DetectedCurveObjects_All)
     End Sub
 
     <Fact>
@@ -88,9 +90,13 @@ Public Class CurveAndBorderTests
         Dim drawn = WithConsole("5,5,0" & vbLf & "5,5,0" & vbLf,
             Sub()
                 first = gp.Get()
-                ' The timer detects about 110 ms after the cursor stops.
+                ' The timer ticks on this thread, the UI thread: it detects nothing while no
+                ' messages are pumped, then about 110 ms after the cursor stops.
+                Threading.Thread.Sleep(300)
+                Assert.Null(detection.rslt)
                 Dim limit = DateTime.Now.AddSeconds(10)
                 Do Until (detection.rslt IsNot Nothing AndAlso detection.rslt.TestedPoint = Pt(5, 5)) OrElse DateTime.Now > limit
+                    System.Windows.Forms.Application.DoEvents()
                     Threading.Thread.Sleep(20)
                 Loop
                 gp.Get()

@@ -58,6 +58,14 @@ Public Class LabelTests
         Assert.True(second.IsLeader)
         Near(Pt(-12, 29), second.LeaderPath3D(2))
         Assert.False(second.UnsolvedIntersection)
+
+        ' Blocked above all along and below at the middle, on a curve whose parameter runs 0 to 1:
+        ' the label moves along below it, clear of the crossing and still over the curve.
+        Dim blockers As New List(Of Curve) From {New LineCurve(Pt(-10, 2.5), Pt(110, 2.5)), New LineCurve(Pt(50, -10), Pt(50, 10))}
+        Dim below = UserTextGeneration.CreateAnnotationInfo(doc, New PolylineCurve({Pt(0, 0), Pt(100, 0)}), New ObjectAttributes, "T-12", 2, "Arial", blockers)
+        Assert.False(below.IsLeader)
+        Assert.Equal(-1.5, below.TextEntity.Plane.Origin.Y, 6)
+        Assert.InRange(below.TextEntity.Plane.Origin.X, 52.4, 97.6)
     End Sub
 
     <Fact>

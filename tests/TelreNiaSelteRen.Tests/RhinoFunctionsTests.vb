@@ -3,6 +3,11 @@ Public Class RhinoFunctionsTests
         Inherits Rhino.PlugIns.PlugIn
     End Class
 
+    ''' <summary>An annotation of a kind that GetAnnotationType does not list.</summary>
+    Private Class OrdinateDimension
+        Inherits AnnotationBase
+    End Class
+
     Private Class NamedCommand
         Inherits Rhino.Commands.Command
         Private ReadOnly _Name As String
@@ -84,6 +89,9 @@ Public Class RhinoFunctionsTests
         Dim leader = doc.Objects.Find(doc.Objects.Add(New Leader()))
         Assert.Equal(RhinoFunctions.RHAnnotationTypes.LeaderObject, RhinoFunctions.GetAnnotationType(leader))
         Assert.Equal(RhinoFunctions.RHAnnotationTypes.OtherObject, RhinoFunctions.GetAnnotationType(AddLine(doc, 0, 0, 1, 0)))
+        Dim ordinate = doc.Objects.Find(doc.Objects.Add(New OrdinateDimension()))
+        Assert.Equal(RhinoFunctions.RHAnnotationTypes.OtherObject, RhinoFunctions.GetAnnotationType(ordinate))
+        Assert.Equal(RhinoFunctions.RHAnnotationTypes.OtherObject, RhinoFunctions.GetAnnotationType(ordinate.Geometry))
 
         RhinoFunctions.SetFontName(style, doc, "Courier")
         RhinoFunctions.SetTextHeight(style, doc, 3.5)
@@ -157,9 +165,9 @@ Public Class RhinoFunctionsTests
         Dim box As New Box(Plane.WorldXY, New Interval(0, 3), New Interval(0, 7), New Interval(0, 1))
         Assert.Equal({7.0, 3.0}, {RhinoFunctions.GetMaxLength(box), RhinoFunctions.GetMinLength(box)})
 
-        ' Six hues spread round the circle; the one next to red is left out.
+        ' Six hues spread round the circle; the two next to red, at 0.36 and 359.64, are left out.
         Dim colours = RhinoFunctions.CreateUniqueColors(4, New List(Of Color) From {Color.Red})
-        Assert.Equal({72, 144, 216, 288, 360}, colours.Select(Function(c) CInt(Math.Round(c.GetHue() / 4) * 4)))
+        Assert.Equal({72, 144, 216, 288}, colours.Select(Function(c) CInt(Math.Round(c.GetHue() / 4) * 4)))
     End Sub
 
     <Fact>

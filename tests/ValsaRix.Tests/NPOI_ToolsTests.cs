@@ -45,6 +45,13 @@ namespace ValsaRix.Tests
 			Assert.True(NPOI_Tools.GetNamedRangeInfo(wb, "Rng", ref info, "S2"));
 			Assert.Equal(2, info.FirstCell.RowIndex); // the last name matching S2 wins
 
+			// A range below the created rows: no first row or cell.
+			n = wb.CreateName(); n.NameName = "Below"; n.RefersToFormula = "S1!$A$9:$B$10";
+			info = new NPOI_Tools.NamedRangeinfo();
+			Assert.True(NPOI_Tools.GetNamedRangeInfo(wb, "Below", ref info));
+			Assert.Null(info.FirstRow);
+			Assert.Null(info.FirstCell);
+
 			info = new NPOI_Tools.NamedRangeinfo();
 			Assert.False(NPOI_Tools.GetNamedRangeInfo(wb, "Missing", ref info));
 			Assert.False(NPOI_Tools.GetNamedRangeInfo(wb, "Rng", ref info, "S1"));

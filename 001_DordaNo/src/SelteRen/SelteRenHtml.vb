@@ -106,7 +106,7 @@ Public Module SelteRenHtml
             Dim str As String = String.Format("<div id=""box-{0}"" class=""{2}"">{1}", GuidName, vbCrLf, box_mode)
             ' An empty caption gets the "no-caption" class, which the CSS shrinks to zero size and
             ' pushes below the box.
-            str &= String.Format("<img id=""image-{0}"" src=""{1}""/>{2}<span class=""caption {4}"">{2}<p>{3}</p>{2}</span>{2}</div>{2}{2}", GuidName, pictures(i), vbCrLf, AllCaptions(i), IIf(String.IsNullOrEmpty(AllCaptions(i)), "no-caption", "simple-caption"))
+            str &= String.Format("<img id=""image-{0}"" src=""{1}""/>{2}<span class=""caption {4}"">{2}<p>{3}</p>{2}</span>{2}</div>{2}{2}", GuidName, System.Net.WebUtility.HtmlEncode(pictures(i)), vbCrLf, System.Net.WebUtility.HtmlEncode(AllCaptions(i)), IIf(String.IsNullOrEmpty(AllCaptions(i)), "no-caption", "simple-caption"))
 
             rst &= str
 

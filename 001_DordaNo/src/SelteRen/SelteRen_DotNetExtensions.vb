@@ -208,8 +208,9 @@ Public Module SelteRen_DotNetExtensions
         Dim hueTolerance As Double = MapValue(0, 1, 0, 360, Tolerance)
 
         ' The window is open at both ends, so a zero tolerance never matches, not even for equal
-        ' hues. Greys all report hue 0.
-        If color1.GetHue - hueTolerance < Color0.GetHue AndAlso Color0.GetHue < color1.GetHue + hueTolerance Then Return True
+        ' hues. Greys all report hue 0. Hues wrap at 360, so 358 and 2 lie 4 apart.
+        Dim hueDistance As Double = Math.Abs(Color0.GetHue - color1.GetHue)
+        If Math.Min(hueDistance, 360 - hueDistance) < hueTolerance Then Return True
         Return False
     End Function
 
@@ -236,10 +237,10 @@ Public Module SelteRen_DotNetExtensions
         Dim G As Int32 = (Color32 >> 8) And &HFF
         Dim B As Int32 = (Color32 >> 16) And &HFF
 
-        ' Mid-range colours have no strong inverse, so 0x7F7F7F is added instead. For example,
-        ' grey (128,128,128) becomes 0xFFFFFF, which is white.
+        ' Mid-range colours have no strong inverse, so 0x7F is added to each channel instead,
+        ' modulo 256. For example, grey (128,128,128) becomes 0xFFFFFF, which is white.
         If Math.Abs(R - 128) <= 64 AndAlso Math.Abs(G - 128) <= 64 AndAlso Math.Abs(B - 128) <= 64 Then
-            Return System.Drawing.ColorTranslator.FromWin32((&H7F7F7F + Color32) And &HFFFFFF)
+            Return Color.FromArgb((R + &H7F) And &HFF, (G + &H7F) And &HFF, (B + &H7F) And &HFF)
         End If
 
 

@@ -26,22 +26,24 @@ Public Class SelteRen_SqlConnexion
 
 
         Try
-            Dim sqlConnexion As New MySqlConnection(ConnexionSql)
-            Dim DB_command As New MySqlCommand(query, sqlConnexion)
-            ' CommandTimeout is in seconds, so the default allows 3000 seconds.
-            DB_command.CommandTimeout = SqlTimeout
-            sqlConnexion.Open()
+            Using sqlConnexion As New MySqlConnection(ConnexionSql)
+                Dim DB_command As New MySqlCommand(query, sqlConnexion)
+                ' CommandTimeout is in seconds, so the default allows 3000 seconds.
+                DB_command.CommandTimeout = SqlTimeout
+                sqlConnexion.Open()
 
-            Dim DB_reader As MySqlDataReader = DB_command.ExecuteReader()
+                Using DB_reader As MySqlDataReader = DB_command.ExecuteReader()
 
-            While DB_reader.Read()
-                ' The column is looked up by name on every row. An unknown name fails on the first
-                ' row and leaves the list empty.
-                ListString.Add(DB_reader.GetString(ColumnName))
-            End While
+                    While DB_reader.Read()
+                        ' The column is looked up by name on every row. An unknown name fails on the first
+                        ' row and leaves the list empty.
+                        ListString.Add(DB_reader.GetString(ColumnName))
+                    End While
 
-            DB_reader.Close()
-            sqlConnexion.Close()
+                    DB_reader.Close()
+                End Using
+                sqlConnexion.Close()
+            End Using
 
 
         Catch ex As Exception
@@ -62,19 +64,21 @@ Public Class SelteRen_SqlConnexion
         Dim ListString As New List(Of Boolean)
 
         Try
-            Dim sqlConnexion As MySqlConnection = New MySqlConnection(ConnexionSql)
-            Dim DB_command As MySqlCommand = New MySqlCommand(query, sqlConnexion)
+            Using sqlConnexion As MySqlConnection = New MySqlConnection(ConnexionSql)
+                Dim DB_command As MySqlCommand = New MySqlCommand(query, sqlConnexion)
 
-            sqlConnexion.Open()
-            Dim DB_reader As MySqlDataReader = DB_command.ExecuteReader()
+                sqlConnexion.Open()
+                Using DB_reader As MySqlDataReader = DB_command.ExecuteReader()
 
 
-            While DB_reader.Read()
-                ListString.Add(DB_reader.GetBoolean(ColumnName))
-            End While
+                    While DB_reader.Read()
+                        ListString.Add(DB_reader.GetBoolean(ColumnName))
+                    End While
 
-            DB_reader.Close()
-            sqlConnexion.Close()
+                    DB_reader.Close()
+                End Using
+                sqlConnexion.Close()
+            End Using
 
 
         Catch ex As Exception
@@ -91,19 +95,21 @@ Public Class SelteRen_SqlConnexion
         Dim ListString As New List(Of Date)
 
         Try
-            Dim sqlConnexion As MySqlConnection = New MySqlConnection(ConnexionSql)
-            Dim DB_command As MySqlCommand = New MySqlCommand(query, sqlConnexion)
+            Using sqlConnexion As MySqlConnection = New MySqlConnection(ConnexionSql)
+                Dim DB_command As MySqlCommand = New MySqlCommand(query, sqlConnexion)
 
-            sqlConnexion.Open()
-            Dim DB_reader As MySqlDataReader = DB_command.ExecuteReader()
+                sqlConnexion.Open()
+                Using DB_reader As MySqlDataReader = DB_command.ExecuteReader()
 
 
-            While DB_reader.Read()
-                ListString.Add(DB_reader.GetDateTime(ColumnName))
-            End While
+                    While DB_reader.Read()
+                        ListString.Add(DB_reader.GetDateTime(ColumnName))
+                    End While
 
-            DB_reader.Close()
-            sqlConnexion.Close()
+                    DB_reader.Close()
+                End Using
+                sqlConnexion.Close()
+            End Using
 
 
         Catch ex As Exception
@@ -117,17 +123,18 @@ Public Class SelteRen_SqlConnexion
     Public Function WriteDataBase(query As String, Silent As Boolean) As Integer
         Try
             Dim nb_of_line As Integer = 0
-            Dim sqlConnexion As MySqlConnection = New MySqlConnection(ConnexionSql)
-            Dim DB_command As MySqlCommand = New MySqlCommand(query, sqlConnexion)
-            sqlConnexion.Open()
-            nb_of_line = DB_command.ExecuteNonQuery()
-            sqlConnexion.Close()
-            ' The return value is the number of rows affected by the statement.
-            Return nb_of_line
+            Using sqlConnexion As MySqlConnection = New MySqlConnection(ConnexionSql)
+                Dim DB_command As MySqlCommand = New MySqlCommand(query, sqlConnexion)
+                sqlConnexion.Open()
+                nb_of_line = DB_command.ExecuteNonQuery()
+                sqlConnexion.Close()
+                ' The return value is the number of rows affected by the statement.
+                Return nb_of_line
+            End Using
 
         Catch ex As Exception
-            ' The error is always shown in a message box.
-            MsgBox(ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.MsgBoxSetForeground, "Error with SQL function WriteDataBase()" & MessageFirewallWhiteList)
+            ' Unless Silent, the error is shown in a message box.
+            If Not Silent Then MsgBox(ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, "Error with SQL function WriteDataBase()" & MessageFirewallWhiteList)
 
         End Try
 

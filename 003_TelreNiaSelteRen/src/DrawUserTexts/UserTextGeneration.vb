@@ -141,21 +141,21 @@ Public Module UserTextGeneration
             TextHasAnyIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
             Dim diff As Double = 0
 
-            ' Tries Mid + diff, then Mid - diff, and stops once either position falls outside the
+            ' Tries Mid + diff, then Mid - diff, and stops before either position falls outside the
             ' domain.
             Do While TextHasAnyIntersections = True
                 ' Converts a quarter of the text width from length into a parameter step. Example:
                 ' width 8, length 100, domain 0 to 1 gives a step of 0.02. This assumes the
                 ' parameter runs roughly evenly with length.
                 diff += resultAnnotationInfo.TextBoxWidth / 4 / crv.GetLength * crv.Domain.Length
+                If crv.Domain.Mid + diff > crv.Domain.Max Then Exit Do
+                If crv.Domain.Mid - diff < crv.Domain.Min Then Exit Do
                 resultAnnotationInfo = GetTextOnCurve(crv.Domain.Mid + diff, doc, crv, TextUsed, ReferenceAnnotationDimStyle.Id, attr, False, TextBoxHeight)
                 TextHasAnyIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
                 If TextHasAnyIntersections = True Then
                     resultAnnotationInfo = GetTextOnCurve(crv.Domain.Mid - diff, doc, crv, TextUsed, ReferenceAnnotationDimStyle.Id, attr, False, TextBoxHeight)
                     TextHasAnyIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
                 End If
-                If crv.Domain.Mid + diff > crv.Domain.Max Then Exit Do
-                If crv.Domain.Mid - diff < crv.Domain.Min Then Exit Do
             Loop
 
             ' -- - Attempt 2: Text on other side of curve -- - '
@@ -165,18 +165,19 @@ Public Module UserTextGeneration
                 TextHasAnyIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
             End If
 
-            ' diff starts at minus one step, so the first pass tests the middle.
-            diff = -resultAnnotationInfo.TextBoxWidth / 4
+            ' diff starts at minus one step, so the first pass tests the middle. The step is the same
+            ' parameter step as in attempt 1.
+            diff = -resultAnnotationInfo.TextBoxWidth / 4 / crv.GetLength * crv.Domain.Length
             Do While TextHasAnyIntersections = True
-                diff += resultAnnotationInfo.TextBoxWidth / 4
+                diff += resultAnnotationInfo.TextBoxWidth / 4 / crv.GetLength * crv.Domain.Length
+                If crv.Domain.Mid + diff > crv.Domain.Max Then Exit Do
+                If crv.Domain.Mid - diff < crv.Domain.Min Then Exit Do
                 resultAnnotationInfo = GetTextOnCurve(crv.Domain.Mid + diff, doc, crv, TextUsed, ReferenceAnnotationDimStyle.Id, attr, True, TextBoxHeight)
                 TextHasAnyIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
                 If TextHasAnyIntersections = True Then
                     resultAnnotationInfo = GetTextOnCurve(crv.Domain.Mid - diff, doc, crv, TextUsed, ReferenceAnnotationDimStyle.Id, attr, True, TextBoxHeight)
                     TextHasAnyIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
                 End If
-                If crv.Domain.Mid + diff > crv.Domain.Max Then Exit Do
-                If crv.Domain.Mid - diff < crv.Domain.Min Then Exit Do
             Loop
 
         End If
@@ -454,7 +455,7 @@ Public Module UserTextGeneration
                         End If
                     Next
                 End If
-                If ExistingAnnotation.BoundingCurve Is Nothing Then MsgBox("WS2D AddRef Error: TextEntity BoundingboxCurves was undefined", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Warning")
+                If ExistingAnnotation.BoundingCurve Is Nothing Then MsgBox("WS2D AddRef Error: TextEntity BoundingboxCurves was undefined", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Warning") : Continue For
                 If Rg.Intersect.Intersection.CurveCurve(ExistingAnnotation.BoundingCurve, TestedAnnotationInfo.BoundingCurve, Tolerance, Tolerance).Count > 0 Then
                     Return True
                 End If

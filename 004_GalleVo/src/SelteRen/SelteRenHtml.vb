@@ -161,7 +161,7 @@ Public Module SelteRenHtml
             Dim unit As String = String.Format("<div id=""box-{0}"" class=""{2}"">{1}", boxid, vbCrLf, boxclass)
             ' An empty caption gets no-caption, which the CSS shrinks to 0x0 and pushes below the
             ' box.
-            unit &= String.Format("<img id=""image-{0}"" src=""{1}""/>{2}<span class=""caption {4}"">{2}<p>{3}</p>{2}</span>{2}</div>{2}{2}", boxid, pictures(i), vbCrLf, Captions(i), IIf(String.IsNullOrEmpty(Captions(i)), "no-caption", "simple-caption"))
+            unit &= String.Format("<img id=""image-{0}"" src=""{1}""/>{2}<span class=""caption {4}"">{2}<p>{3}</p>{2}</span>{2}</div>{2}{2}", boxid, System.Net.WebUtility.HtmlEncode(pictures(i)), vbCrLf, System.Net.WebUtility.HtmlEncode(Captions(i)), IIf(String.IsNullOrEmpty(Captions(i)), "no-caption", "simple-caption"))
             result &= unit
         Next
 

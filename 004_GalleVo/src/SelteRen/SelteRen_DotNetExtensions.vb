@@ -72,7 +72,7 @@ Public Module SelteRen_DotNetExtensions
                         obj = XML_Serializer.Deserialize(sr)
                     End Using
                 Catch ex As Exception
-                    If Not Silent AndAlso Not String.IsNullOrEmpty(ErrorMessage) Then MsgBox(ErrorMessage & vbCrLf & ex.Message, vbOKOnly + vbQuestion + vbMsgBoxSetForeground + vbCritical, "Error")
+                    If Not Silent AndAlso Not String.IsNullOrEmpty(ErrorMessage) Then MsgBox(ErrorMessage & vbCrLf & ex.Message, vbOKOnly + vbMsgBoxSetForeground + vbCritical, "Error")
                     Return Nothing
                 End Try
                 Return obj
@@ -87,7 +87,7 @@ Public Module SelteRen_DotNetExtensions
                         Return deserializer.Deserialize(Of T)(sr)
                     End Using
                 Catch ex As Exception
-                    If Not Silent AndAlso Not String.IsNullOrEmpty(ErrorMessage) Then MsgBox(ErrorMessage & vbCrLf & ex.Message, vbOKOnly + vbQuestion + vbMsgBoxSetForeground + vbCritical, "Error")
+                    If Not Silent AndAlso Not String.IsNullOrEmpty(ErrorMessage) Then MsgBox(ErrorMessage & vbCrLf & ex.Message, vbOKOnly + vbMsgBoxSetForeground + vbCritical, "Error")
                     Return Nothing
                 End Try
         End Select
@@ -121,12 +121,13 @@ Public Module SelteRen_DotNetExtensions
 
     ''' <summary>
     ''' Only GetHue is compared, so grays and colors of equal hue but different brightness count as
-    ''' close. Both bounds are exclusive.
+    ''' close. Both bounds are exclusive. Hues wrap at 360, so 358 and 2 lie 4 apart.
     ''' </summary>
     Public Function IsCloseTo(Color0 As Color, color1 As Color, Tolerance As Double) As Boolean
         Dim margin As Double = SelteRen_DotNetFunctions.MapValue(0, 1, 0, 360, Tolerance)
 
-        If color1.GetHue - margin < Color0.GetHue AndAlso Color0.GetHue < color1.GetHue + margin Then Return True
+        Dim hueDistance As Double = Math.Abs(Color0.GetHue - color1.GetHue)
+        If Math.Min(hueDistance, 360 - hueDistance) < margin Then Return True
 
         Return False
     End Function
@@ -153,10 +154,10 @@ Public Module SelteRen_DotNetExtensions
         Dim redComponent = (colorBGR >> 16) And &HFF
 
         ' When every channel is within 0x40 of 0x80 (64 to 192), inverting would give a similar
-        ' color, so 0x7F7F7F is added instead and masked to 24 bits: 0x404040 becomes 0xBFBFBF.
+        ' color, so 0x7F is added to each channel instead, modulo 256: 0x404040 becomes 0xBFBFBF.
         ' Otherwise every channel is inverted: 0x000000 becomes 0xFFFFFF.
         If (Math.Abs(blueComponent - &H80) <= &H40 AndAlso Math.Abs(greenComponent - &H80) <= &H40 AndAlso Math.Abs(redComponent - &H80) <= &H40) Then
-            Return System.Drawing.ColorTranslator.FromWin32((&H7F7F7F + colorBGR) And &HFFFFFF)
+            Return System.Drawing.ColorTranslator.FromWin32(((blueComponent + &H7F) And &HFF) Or (((greenComponent + &H7F) And &HFF) << 8) Or (((redComponent + &H7F) And &HFF) << 16))
         Else
             Return System.Drawing.ColorTranslator.FromWin32(colorBGR Xor &HFFFFFF)
         End If

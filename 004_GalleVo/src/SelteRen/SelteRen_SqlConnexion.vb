@@ -27,15 +27,17 @@ Public Class SelteRen_SqlConnexion
     Public Function ReadDataBase(query As String, ColumnName As String, ByRef ErrorMessage As String, Optional SqlTimeout As Integer = 3000) As List(Of String)
         Dim Result As New List(Of String)
         Try
-            Dim myConnexionSql As New MySqlConnection(ConnexionSql)
-            Dim myCommand As New MySqlCommand(query, myConnexionSql) With {.CommandTimeout = SqlTimeout}
-            myConnexionSql.Open()
-            Dim reader As MySqlDataReader = myCommand.ExecuteReader()
-            While reader.Read()
-                Result.Add(reader.GetString(ColumnName))
-            End While
-            reader.Close()
-            myConnexionSql.Close()
+            Using myConnexionSql As New MySqlConnection(ConnexionSql)
+                Dim myCommand As New MySqlCommand(query, myConnexionSql) With {.CommandTimeout = SqlTimeout}
+                myConnexionSql.Open()
+                Using reader As MySqlDataReader = myCommand.ExecuteReader()
+                    While reader.Read()
+                        Result.Add(reader.GetString(ColumnName))
+                    End While
+                    reader.Close()
+                End Using
+                myConnexionSql.Close()
+            End Using
         Catch ex As Exception
             ErrorMessage &= vbCrLf & "Error with SQL function ReadDatabase(): " & ex.Message & MessageFirewallWhiteList
         End Try
@@ -50,15 +52,17 @@ Public Class SelteRen_SqlConnexion
         ErrorMessage = Nothing
         Dim Result As New List(Of Boolean)
         Try
-            Dim myConnexionSql As New MySqlConnection(ConnexionSql)
-            Dim myCommand As New MySqlCommand(query, myConnexionSql)
-            myConnexionSql.Open()
-            Dim reader As MySqlDataReader = myCommand.ExecuteReader()
-            While reader.Read()
-                Result.Add(reader.GetBoolean(ColumnName))
-            End While
-            reader.Close()
-            myConnexionSql.Close()
+            Using myConnexionSql As New MySqlConnection(ConnexionSql)
+                Dim myCommand As New MySqlCommand(query, myConnexionSql)
+                myConnexionSql.Open()
+                Using reader As MySqlDataReader = myCommand.ExecuteReader()
+                    While reader.Read()
+                        Result.Add(reader.GetBoolean(ColumnName))
+                    End While
+                    reader.Close()
+                End Using
+                myConnexionSql.Close()
+            End Using
         Catch ex As Exception
             ErrorMessage &= vbCrLf & "Error with SQL function ReadDatabaseBool(): " & ex.Message & MessageFirewallWhiteList
         End Try
@@ -69,15 +73,17 @@ Public Class SelteRen_SqlConnexion
         ErrorMessage = Nothing
         Dim Result As New List(Of Date)
         Try
-            Dim myConnexionSql As New MySqlConnection(ConnexionSql)
-            Dim myCommand As New MySqlCommand(query, myConnexionSql)
-            myConnexionSql.Open()
-            Dim reader As MySqlDataReader = myCommand.ExecuteReader()
-            While reader.Read()
-                Result.Add(reader.GetDateTime(ColumnName))
-            End While
-            reader.Close()
-            myConnexionSql.Close()
+            Using myConnexionSql As New MySqlConnection(ConnexionSql)
+                Dim myCommand As New MySqlCommand(query, myConnexionSql)
+                myConnexionSql.Open()
+                Using reader As MySqlDataReader = myCommand.ExecuteReader()
+                    While reader.Read()
+                        Result.Add(reader.GetDateTime(ColumnName))
+                    End While
+                    reader.Close()
+                End Using
+                myConnexionSql.Close()
+            End Using
         Catch ex As Exception
             ErrorMessage &= vbCrLf & "Error with SQL function ReadDatabaseDate(): " & ex.Message & MessageFirewallWhiteList
         End Try
@@ -90,16 +96,17 @@ Public Class SelteRen_SqlConnexion
     ''' </summary>
     Public Function WriteDataBase(query As String, Silent As Boolean) As Integer
         Try
-            Dim myConnexionSql As New MySqlConnection(ConnexionSql)
-            Dim myCommand As New MySqlCommand(query, myConnexionSql)
-            myConnexionSql.Open()
-            Dim Result As Integer = myCommand.ExecuteNonQuery()
-            myConnexionSql.Close()
-            Return Result
+            Using myConnexionSql As New MySqlConnection(ConnexionSql)
+                Dim myCommand As New MySqlCommand(query, myConnexionSql)
+                myConnexionSql.Open()
+                Dim Result As Integer = myCommand.ExecuteNonQuery()
+                myConnexionSql.Close()
+                Return Result
+            End Using
         Catch ex As Exception
             If Not Silent Then
                 ' Here the firewall hint goes in the box title, not the message.
-                MsgBox(ex.Message, vbOKOnly + vbQuestion + vbMsgBoxSetForeground + vbCritical, "Error with SQL function WriteDataBase()" & MessageFirewallWhiteList)
+                MsgBox(ex.Message, vbOKOnly + vbMsgBoxSetForeground + vbCritical, "Error with SQL function WriteDataBase()" & MessageFirewallWhiteList)
             End If
         End Try
         Return Nothing

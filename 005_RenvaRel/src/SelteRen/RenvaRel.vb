@@ -181,7 +181,7 @@ Namespace SelteRen
                 ' An empty caption takes the no-caption class, which the CSS shrinks to 0px and
                 ' moves below the box.
                 BoxHtmlCode &= String.Format("<img id=""image-{0}"" src=""{1}""/>{2}<span class=""caption {4}"">{2}<p>{3}</p>{2}</span>{2}</div>{2}{2}",
-                                              BoxId, pic, vbCrLf, Captions.Item(idx), IIf(String.IsNullOrEmpty(Captions.Item(idx)), "no-caption", "simple-caption"))
+                                              BoxId, System.Net.WebUtility.HtmlEncode(pic), vbCrLf, System.Net.WebUtility.HtmlEncode(Captions.Item(idx)), IIf(String.IsNullOrEmpty(Captions.Item(idx)), "no-caption", "simple-caption"))
 
                 HtmlResult &= BoxHtmlCode
             Next
@@ -251,24 +251,26 @@ Namespace SelteRen
 
             Try
                 ' Prepare connection
-                Dim connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
-                Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
-                sqlQuery.CommandTimeout = SqlTimeout
+                Using connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
+                    Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
+                    sqlQuery.CommandTimeout = SqlTimeout
 
-                'Connect to databse
-                connection.Open()
+                    'Connect to databse
+                    connection.Open()
 
-                'read the query replies
-                Dim reader As MySql.Data.MySqlClient.MySqlDataReader = sqlQuery.ExecuteReader()
-                While reader.Read()
-                    ' GetString throws on a NULL value, which ends the read and keeps only the
-                    ' earlier rows.
-                    Result.Add(reader.GetString(ColumnName))
-                End While
+                    'read the query replies
+                    Using reader As MySql.Data.MySqlClient.MySqlDataReader = sqlQuery.ExecuteReader()
+                        While reader.Read()
+                            ' GetString throws on a NULL value, which ends the read and keeps only the
+                            ' earlier rows.
+                            Result.Add(reader.GetString(ColumnName))
+                        End While
 
-                'close connection
-                reader.Close()
-                connection.Close()
+                        'close connection
+                        reader.Close()
+                    End Using
+                    connection.Close()
+                End Using
             Catch ex As Exception
                 ErrorMessage &= vbCrLf & "Error with SQL function ReadDatabase(): " & ex.Message & MessageFirewallWhiteList
             End Try
@@ -284,21 +286,23 @@ Namespace SelteRen
             Dim Result As New List(Of Boolean)
             Try
                 ' Prepare connection
-                Dim connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
-                Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
+                Using connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
+                    Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
 
-                'Connect to databse
-                connection.Open()
+                    'Connect to databse
+                    connection.Open()
 
-                'read the query replies
-                Dim reader As MySql.Data.MySqlClient.MySqlDataReader = sqlQuery.ExecuteReader()
-                While reader.Read()
-                    Result.Add(reader.GetBoolean(ColumnName))
-                End While
+                    'read the query replies
+                    Using reader As MySql.Data.MySqlClient.MySqlDataReader = sqlQuery.ExecuteReader()
+                        While reader.Read()
+                            Result.Add(reader.GetBoolean(ColumnName))
+                        End While
 
-                'close connection
-                reader.Close()
-                connection.Close()
+                        'close connection
+                        reader.Close()
+                    End Using
+                    connection.Close()
+                End Using
             Catch ex As Exception
                 ErrorMessage &= vbCrLf & "Error with SQL function ReadDatabaseBool(): " & ex.Message & MessageFirewallWhiteList
             End Try
@@ -310,21 +314,23 @@ Namespace SelteRen
             Dim Result As New List(Of DateTime)
             Try
                 ' Prepare connection
-                Dim connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
-                Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
+                Using connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
+                    Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
 
-                'Connect to databse
-                connection.Open()
+                    'Connect to databse
+                    connection.Open()
 
-                'read the query replies
-                Dim reader As MySql.Data.MySqlClient.MySqlDataReader = sqlQuery.ExecuteReader()
-                While reader.Read()
-                    Result.Add(reader.GetDateTime(ColumnName))
-                End While
+                    'read the query replies
+                    Using reader As MySql.Data.MySqlClient.MySqlDataReader = sqlQuery.ExecuteReader()
+                        While reader.Read()
+                            Result.Add(reader.GetDateTime(ColumnName))
+                        End While
 
-                'close connection
-                reader.Close()
-                connection.Close()
+                        'close connection
+                        reader.Close()
+                    End Using
+                    connection.Close()
+                End Using
             Catch ex As Exception
                 ErrorMessage &= vbCrLf & "Error with SQL function ReadDatabaseDate(): " & ex.Message & MessageFirewallWhiteList
             End Try
@@ -338,22 +344,23 @@ Namespace SelteRen
         Public Function WriteDataBase(query As String, Silent As Boolean) As Integer
             Try
                 ' Prepare connection
-                Dim connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
-                Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
+                Using connection As New MySql.Data.MySqlClient.MySqlConnection(_ConnexionSql)
+                    Dim sqlQuery As New MySql.Data.MySqlClient.MySqlCommand(query, connection)
 
-                'Connect to databse
-                connection.Open()
+                    'Connect to databse
+                    connection.Open()
 
-                'read the number of lines affected
-                Dim NumberLinesAffected As Integer = sqlQuery.ExecuteNonQuery()
+                    'read the number of lines affected
+                    Dim NumberLinesAffected As Integer = sqlQuery.ExecuteNonQuery()
 
-                'close connection
-                connection.Close()
+                    'close connection
+                    connection.Close()
 
-                Return NumberLinesAffected
+                    Return NumberLinesAffected
+                End Using
             Catch ex As Exception
                 If Not Silent Then
-                    MsgBox(ex.Message, MsgBoxStyle.MsgBoxSetForeground + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Error with SQL function WriteDataBase()" & MessageFirewallWhiteList)
+                    MsgBox(ex.Message, MsgBoxStyle.MsgBoxSetForeground + MsgBoxStyle.Critical, "Error with SQL function WriteDataBase()" & MessageFirewallWhiteList)
                 End If
             End Try
 
@@ -387,9 +394,11 @@ Namespace SelteRen
         Public Function IsCloseTo(Color0 As Color, color1 As Color, Tolerance As Double) As Boolean
             ' GetHue returns degrees from 0 to 360, so the tolerance is passed through MapValue
             ' with the ranges 0–1 and 0–360 before comparing. The bounds are strict: a hue exactly
-            ' MatchedTolerance away is not close. Saturation and brightness are ignored.
+            ' MatchedTolerance away is not close. Saturation and brightness are ignored. Hues wrap
+            ' at 360, so 358 and 2 lie 4 apart.
             Dim MatchedTolerance As Double = SelteRen_DotNetFunctions.MapValue(0, 1, 0, 360, Tolerance)
-            If color1.GetHue - MatchedTolerance < Color0.GetHue AndAlso Color0.GetHue < color1.GetHue + MatchedTolerance Then Return True
+            Dim HueDistance As Double = Math.Abs(Color0.GetHue - color1.GetHue)
+            If Math.Min(HueDistance, 360 - HueDistance) < MatchedTolerance Then Return True
             Return False
         End Function
 
@@ -409,14 +418,14 @@ Namespace SelteRen
             Dim g As Integer = theColor >> 8 And 255
             Dim b As Integer = theColor >> 16 And 255
 
-            ' A colour counts as gray when every channel is within 64 of 128. For (128,128,128),
-            ' 0x808080 + 0x7F7F7F = 0xFFFFFF, white; + binds tighter than And, so the mask applies
-            ' to the sum. Otherwise XOR flips every channel, so black becomes white.
+            ' A colour counts as gray when every channel is within 64 of 128. Then 127 is added to
+            ' each channel, modulo 256: (128,128,128) becomes (255,255,255), white. Otherwise XOR
+            ' flips every channel, so black becomes white.
             If Math.Abs(r - 128) <= 64 AndAlso
                 Math.Abs(g - 128) <= 64 AndAlso
                 Math.Abs(b - 128) <= 64 Then
                 ' the color is too gray, lighten 50% if possible
-                Return Drawing.ColorTranslator.FromWin32(8355711 + theColor And 16777215)
+                Return Color.FromArgb((r + 127) And 255, (g + 127) And 255, (b + 127) And 255)
             Else
                 ' invert & return color
                 Return Drawing.ColorTranslator.FromWin32(theColor Xor 16777215)
@@ -457,7 +466,7 @@ Namespace SelteRen
 
             Catch ex As Exception
                 If Not Silent AndAlso Not String.IsNullOrEmpty(ErrorMessage) Then MsgBox(ErrorMessage, MsgBoxStyle.MsgBoxSetForeground Or
-                       MsgBoxStyle.Critical Or MsgBoxStyle.Question, "Error")
+                       MsgBoxStyle.Critical, "Error")
                 ' Failure returns the default of T: Nothing for reference types, zero values for
                 ' structures. The message box shows only when Silent is False and ErrorMessage is
                 ' not empty.
