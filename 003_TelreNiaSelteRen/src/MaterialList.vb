@@ -265,8 +265,7 @@ Public Class SelteRenMaterial
         Dim t1 As SelteRenMaterial = TryCast(a, SelteRenMaterial)
         Dim t2 As SelteRenMaterial = TryCast(b, SelteRenMaterial)
         ' Compare the two objects
-        Dim MyCompInt As Integer = String.Compare(t1.EnglishName, t2.EnglishName, True)
-        If MyCompInt = 0 Then MyCompInt = String.Compare(t1.LocalName, t2.LocalName, True)
+        Dim MyCompInt As Integer = t1.CompareTo(t2)
         If MyCompInt = 0 Then
             Return 0
         ElseIf MyCompInt > 0 Then
