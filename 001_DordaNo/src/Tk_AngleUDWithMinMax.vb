@@ -1,14 +1,10 @@
-Imports System.Windows.Forms.ComponentModel.Com2Interop
-Imports System.Windows.Forms.VisualStyles.VisualStyleElement
-Imports System.ComponentModel
-Imports System.ComponentModel.Design
 Public Class Tk_AngleUDWithMinMax
     Inherits Tk_NUDwithMinMax
     Public Sub New()
         MyBase.New
         MyBase.DisplayUnitText = "°"
-        Minimum = New Decimal(360001, 0, 0, True, 3)
-        Maximum = New Decimal(360001, 0, 0, False, 3)
+        Minimum = -360.001D
+        Maximum = 360.001D
 
     End Sub
 
@@ -37,7 +33,7 @@ Public Class Tk_AngleUDWithMinMax
 
     Public ReadOnly Property Angle As Double
         Get
-            If value = Maximum OrElse Value = Minimum Then Return Double.NaN
+            If Value = Maximum OrElse Value = Minimum Then Return Double.NaN
             Dim d As Double = Convert.ToDouble(Value)
             While d < 0
                 d += 360.0
