@@ -29,7 +29,7 @@ Public Class CurveMassProperties
     _Length = Crv.GetLength
     _Centroid = GetCurveCentroid(_Crv)
     ' The vector result is stored as a Point3d.
-    _Inertia = CType(GetCurveInertia2(_Crv, _Centroid), Point3d)
+    _Inertia = CType(GetCurveInertia(_Crv, _Centroid), Point3d)
   End Sub
 
   ''' <summary>
@@ -53,7 +53,7 @@ Public Class CurveMassProperties
 
   End Function
 
-  Private Function GetCurveInertia2(crv As Rhino.Geometry.Curve, G As Point3d) As Vector3d
+  Private Function GetCurveInertia(crv As Rhino.Geometry.Curve, G As Point3d) As Vector3d
 
     Dim p As Point3d
     Dim Inertia As Vector3d

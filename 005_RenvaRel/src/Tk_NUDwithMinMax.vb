@@ -66,21 +66,21 @@ Public Class Tk_NUDwithMinMax
     Sub SetValue(value As Double)
         ' Saves the flag and restores it afterwards, so a call made inside another code change
         ' keeps the outer state.
-        Dim elpechbycode As Boolean = ValueChangedByCode
+        Dim ValueChangedByCode_WasAlreadyTrue As Boolean = ValueChangedByCode
         ValueChangedByCode = True
         Me.Value = value
-        ValueChangedByCode = elpechbycode
+        ValueChangedByCode = ValueChangedByCode_WasAlreadyTrue
     End Sub
     Sub SetStatus_Unset()
-        Dim elpechbycode As Boolean = ValueChangedByCode
+        Dim ValueChangedByCode_WasAlreadyTrue As Boolean = ValueChangedByCode
         ValueChangedByCode = True
         Me.Value = Me.Minimum
-        ValueChangedByCode = elpechbycode
+        ValueChangedByCode = ValueChangedByCode_WasAlreadyTrue
     End Sub
     Sub SetStatus_Various()
-        Dim elpechbycode As Boolean = ValueChangedByCode
+        Dim ValueChangedByCode_WasAlreadyTrue As Boolean = ValueChangedByCode
         ValueChangedByCode = True
         Me.Value = Me.Maximum
-        ValueChangedByCode = elpechbycode
+        ValueChangedByCode = ValueChangedByCode_WasAlreadyTrue
     End Sub
 End Class

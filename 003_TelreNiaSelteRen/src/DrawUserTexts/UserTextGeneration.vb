@@ -222,7 +222,7 @@ Public Module UserTextGeneration
 
         Dim AllLeaderPathPointOptions As New List(Of Rg.Point3d)
 
-        Dim FoundNonIntersectingOption As Boolean = True
+        Dim LeaderTextHasIntersections As Boolean = True
 
         ' Search order: displacement, then start point, then the four quadrants (up-right,
         ' up-left, down-right, down-left). That is at most 35 × 5 × 4 = 700 tries, and the first
@@ -249,9 +249,8 @@ Public Module UserTextGeneration
                 tempPlane.OriginX += (resultAnnotationInfo.TextBoxWidth / 2)
                 resultAnnotationInfo.TextEntity = Rhino.Geometry.TextEntity.Create(TextUsed, tempPlane, ReferenceAnnotationDimStyle, False, 0, 0)
 
-                ' FoundNonIntersectingOption holds True while the tried position still intersects.
-                FoundNonIntersectingOption = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
-                If FoundNonIntersectingOption = False Then
+                LeaderTextHasIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
+                If LeaderTextHasIntersections = False Then
                     If TextUsed = MissingTextFallbackValue Then resultAnnotationInfo.IsTextUsingFallBackValue = True
                     Return resultAnnotationInfo
                 End If
@@ -273,8 +272,8 @@ Public Module UserTextGeneration
                 tempPlane.OriginX -= (resultAnnotationInfo.TextBoxWidth / 2)
                 resultAnnotationInfo.TextLeftStartPlane = tempPlane
 
-                FoundNonIntersectingOption = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
-                If FoundNonIntersectingOption = False Then
+                LeaderTextHasIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
+                If LeaderTextHasIntersections = False Then
                     If TextUsed = MissingTextFallbackValue Then resultAnnotationInfo.IsTextUsingFallBackValue = True
                     Return resultAnnotationInfo
                 End If
@@ -294,8 +293,8 @@ Public Module UserTextGeneration
                 tempPlane.OriginX += (resultAnnotationInfo.TextBoxWidth / 2)
                 resultAnnotationInfo.TextEntity = Rhino.Geometry.TextEntity.Create(TextUsed, tempPlane, ReferenceAnnotationDimStyle, False, 0, 0)
 
-                FoundNonIntersectingOption = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
-                If FoundNonIntersectingOption = False Then
+                LeaderTextHasIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
+                If LeaderTextHasIntersections = False Then
                     If TextUsed = MissingTextFallbackValue Then resultAnnotationInfo.IsTextUsingFallBackValue = True
                     Return resultAnnotationInfo
                 End If
@@ -315,8 +314,8 @@ Public Module UserTextGeneration
                 tempPlane.OriginX -= (resultAnnotationInfo.TextBoxWidth / 2)
                 resultAnnotationInfo.TextLeftStartPlane = tempPlane
 
-                FoundNonIntersectingOption = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
-                If FoundNonIntersectingOption = False Then
+                LeaderTextHasIntersections = TextHasIntersections(doc, resultAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
+                If LeaderTextHasIntersections = False Then
                     If TextUsed = MissingTextFallbackValue Then resultAnnotationInfo.IsTextUsingFallBackValue = True
                     Return resultAnnotationInfo
                 End If
@@ -326,7 +325,7 @@ Public Module UserTextGeneration
 
         ' All tries failed. The info keeps the last position tried: down-left, largest
         ' displacement, start point at 0.9.
-        resultAnnotationInfo.UnsolvedIntersection = FoundNonIntersectingOption
+        resultAnnotationInfo.UnsolvedIntersection = LeaderTextHasIntersections
         If TextUsed = MissingTextFallbackValue Then resultAnnotationInfo.IsTextUsingFallBackValue = True
         Return resultAnnotationInfo
     End Function

@@ -146,18 +146,17 @@ Public Module SelteRen_DotNetExtensions
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function GetContrastColor(ByVal clr As System.Drawing.Color) As System.Drawing.Color
-        ' ToWin32 puts red in the low byte and blue in bits 16-23. All three channels are treated
-        ' alike below, so the order does not affect the result.
+        ' ToWin32 puts red in the low byte and blue in bits 16-23.
         Dim colorBGR = System.Drawing.ColorTranslator.ToWin32(clr)
-        Dim blueComponent = colorBGR And &HFF
+        Dim redComponent = colorBGR And &HFF
         Dim greenComponent = (colorBGR >> 8) And &HFF
-        Dim redComponent = (colorBGR >> 16) And &HFF
+        Dim blueComponent = (colorBGR >> 16) And &HFF
 
         ' When every channel is within 0x40 of 0x80 (64 to 192), inverting would give a similar
         ' color, so 0x7F is added to each channel instead, modulo 256: 0x404040 becomes 0xBFBFBF.
         ' Otherwise every channel is inverted: 0x000000 becomes 0xFFFFFF.
-        If (Math.Abs(blueComponent - &H80) <= &H40 AndAlso Math.Abs(greenComponent - &H80) <= &H40 AndAlso Math.Abs(redComponent - &H80) <= &H40) Then
-            Return System.Drawing.ColorTranslator.FromWin32(((blueComponent + &H7F) And &HFF) Or (((greenComponent + &H7F) And &HFF) << 8) Or (((redComponent + &H7F) And &HFF) << 16))
+        If (Math.Abs(redComponent - &H80) <= &H40 AndAlso Math.Abs(greenComponent - &H80) <= &H40 AndAlso Math.Abs(blueComponent - &H80) <= &H40) Then
+            Return System.Drawing.ColorTranslator.FromWin32(((redComponent + &H7F) And &HFF) Or (((greenComponent + &H7F) And &HFF) << 8) Or (((blueComponent + &H7F) And &HFF) << 16))
         Else
             Return System.Drawing.ColorTranslator.FromWin32(colorBGR Xor &HFFFFFF)
         End If
