@@ -283,8 +283,7 @@ Public Class SelteRenMaterial
 
     Public Sub New()
         Me.VolumicMassKgM3 = 0
-        Dim generatedGuid As New Guid
-        generatedGuid = Guid.NewGuid()
+        Dim generatedGuid As Guid = Guid.NewGuid()
         ' The parameterless constructor gives a random 15-character hex name (the GUID without
         ' dashes, first character skipped) and zero density. Unit stays Nothing, so
         ' VolumicMassKgM3WithUnit reads "0 ".

@@ -219,9 +219,8 @@ Public Module RhinoFunctions
     End Function
 
     Public Function GetInstanceDef(MyBlockInstRefObj As InstanceReferenceGeometry) As InstanceDefinition
-        Dim InstRefObj As Rhino.Geometry.InstanceReferenceGeometry = MyBlockInstRefObj
         ' Looks in the active document, which must be the one that holds the definition.
-        Return RhinoDoc.ActiveDoc.InstanceDefinitions.Find(InstRefObj.ParentIdefId, False)
+        Return RhinoDoc.ActiveDoc.InstanceDefinitions.Find(MyBlockInstRefObj.ParentIdefId, False)
     End Function
 #End Region
 
@@ -319,11 +318,9 @@ Public Module RhinoFunctions
     End Function
 
     Public Function BlendAndMergeCurves(Curves As List(Of Curve)) As List(Of Curve)
-        Dim Result As New List(Of Curve)
-        ' tempcrvs is the same list as Result, so the blends are appended after the sorted input
-        ' curves before joining. The loop bound is read once, so added blends are not themselves
-        ' blended.
-        Dim tempcrvs As List(Of Curve) = Result
+        ' The blends are appended after the sorted input curves before joining. The loop bound is
+        ' read once, so added blends are not themselves blended.
+        Dim tempcrvs As New List(Of Curve)
         tempcrvs.AddRange(SortByXLocation(Curves.ToArray))
         If tempcrvs.Count >= 2 Then
             For i As Integer = 0 To tempcrvs.Count - 2

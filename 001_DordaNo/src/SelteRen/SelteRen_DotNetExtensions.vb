@@ -108,9 +108,8 @@ Public Module SelteRen_DotNetExtensions
                 Catch ex As Exception
                     If Silent = False Then
                         If String.IsNullOrEmpty(ErrorMessage) = False Then
-                            ' 4096 is MsgBoxStyle.SystemModal. An empty ErrorMessage suppresses
-                            ' the box even when Silent is False.
-                            MsgBox(ErrorMessage & vbNewLine & ex.Message, Microsoft.VisualBasic.MsgBoxStyle.Exclamation Or 4096, "Error")
+                            ' An empty ErrorMessage suppresses the box even when Silent is False.
+                            MsgBox(ErrorMessage & vbNewLine & ex.Message, Microsoft.VisualBasic.MsgBoxStyle.Exclamation Or MsgBoxStyle.SystemModal, "Error")
                         End If
 
                     End If
@@ -135,7 +134,7 @@ Public Module SelteRen_DotNetExtensions
                 Catch ex As Exception
                     If Silent = False Then
                         If String.IsNullOrEmpty(ErrorMessage) = False Then
-                            MsgBox(ErrorMessage & vbNewLine & ex.Message, Microsoft.VisualBasic.MsgBoxStyle.Exclamation Or 4096, "Error")
+                            MsgBox(ErrorMessage & vbNewLine & ex.Message, Microsoft.VisualBasic.MsgBoxStyle.Exclamation Or MsgBoxStyle.SystemModal, "Error")
                         End If
 
                     End If

@@ -114,8 +114,7 @@ Namespace SelteRen
         Public Function GetHtmlGalleryFromImages(pictures As List(Of Bmp), Captions As List(Of String), Optional IncludeGaleryCss As Boolean = False,
                                                  Optional mode As HtmlGalleryOption = HtmlGalleryOption.Wide) As String
             Dim ListToBase64 As New List(Of String)
-            For Each item In pictures
-                Dim pic As Img = item
+            For Each pic As Img In pictures
                 ListToBase64.Add("data:image/jpeg;base64," & ImageToBase64(pic, Imaging.ImageFormat.Jpeg))
             Next
 
@@ -451,8 +450,7 @@ Namespace SelteRen
 
             ' Int rounds toward negative infinity, so this floors to a multiple of the step:
             ' RoundTo(7.9, 2) = 6 and RoundTo(-1, 2) = -2.
-            Dim Result = CDbl(RoundingStep * Int(d / RoundingStep))
-            Return Result
+            Return RoundingStep * Int(d / RoundingStep)
         End Function
 
         Public Function Deserialize(Of T)(ByVal toDeserialize As String, Optional ErrorMessage As String = "Impossible to read the data", Optional Silent As Boolean = False) As T
