@@ -6,9 +6,7 @@ using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
 using NPOI.SS.Util;
 using NPOI.XSSF.UserModel;
-using static Microsoft.VisualBasic.Information;
 using static Microsoft.VisualBasic.Interaction;
-using static Microsoft.VisualBasic.Strings;
 namespace ValsaRix
 {
 	/// <summary>
@@ -34,7 +32,6 @@ namespace ValsaRix
 		/// </summary>
 		public static bool GetNamedRangeInfo(IWorkbook Workbook, string RangeName, ref NamedRangeinfo rslt, string SheetName = "")
 		{
-			bool GetNamedRangeInfoRet = default;
 			if (SheetName == "")
 			{
 				rslt.Name = Workbook.GetName(RangeName);
@@ -96,8 +93,7 @@ namespace ValsaRix
 			}
 			rslt.FirstCell = rslt.FirstRow?.GetCell(LeftColIndex);
 			rslt.LastRow = rslt.Sheet.GetRow(BottomRowIndex);
-			GetNamedRangeInfoRet = true;
-			return GetNamedRangeInfoRet;
+			return true;
 		}
 
 		public static void EvaluateWorkBook(ref IWorkbook workbook)
@@ -111,11 +107,9 @@ namespace ValsaRix
 		/// </summary>
 		public static void FillRow(IRow row, List<string> Values, string ModelUnit, bool SkipCellsWithContent = true)
 		{
-			ICell cell;
-			int loopTo = Values.Count - 1;
-			for (int col = 0; col <= loopTo; col++)
+			for (int col = 0; col < Values.Count; col++)
 			{
-				cell = row.GetCell(col) ?? row.CreateCell(col);
+				ICell cell = row.GetCell(col) ?? row.CreateCell(col);
 				// Only empty or blank cells are written unless SkipCellsWithContent is false;
 				// numbers and formulas are left as they are.
 				if (!SkipCellsWithContent || (cell.CellType == CellType.String && cell.StringCellValue == "") || cell.CellType == CellType.Blank)
@@ -123,7 +117,6 @@ namespace ValsaRix
 					cell.SetCellType(CellType.String);
 					cell.SetCellValue(string.Format(Values[col] ?? "", ModelUnit));
 				}
-				cell = null;
 			}
 		}
 
@@ -172,7 +165,7 @@ namespace ValsaRix
 
 
 					}
-					catch (Exception ex)
+					catch (Exception)
 					{
 						return double.NaN;
 					}
@@ -243,10 +236,9 @@ namespace ValsaRix
 				formula = formula.Remove(0, 1);
 			}
 
-			ICell cell = null;
 			IRow row = Sheet.GetRow(RowIndex) ?? Sheet.CreateRow(RowIndex);
 
-			cell = row.GetCell(ColumnIndex) ?? row.CreateCell(ColumnIndex);
+			ICell cell = row.GetCell(ColumnIndex) ?? row.CreateCell(ColumnIndex);
 			try
 			{
 				cell.SetCellType(CellType.Formula);
@@ -258,16 +250,14 @@ namespace ValsaRix
 				// tell the formula was rejected.
 				MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error");
 			}
-			row = null;
 			return cell;
 		}
 
 		public static ICell SetCellText(ISheet Sheet, int RowIndex, int ColumnIndex, string text, bool SkipCellsWithContent = true)
 		{
-			ICell cell = null;
 			IRow row = Sheet.GetRow(RowIndex) ?? Sheet.CreateRow(RowIndex);
 
-			cell = row.GetCell(ColumnIndex) ?? row.CreateCell(ColumnIndex);
+			ICell cell = row.GetCell(ColumnIndex) ?? row.CreateCell(ColumnIndex);
 			if (!SkipCellsWithContent || (cell.CellType == CellType.String && cell.StringCellValue == "") || cell.CellType == CellType.Blank)
 			{
 				try
@@ -280,7 +270,6 @@ namespace ValsaRix
 					MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error");
 				}
 			}
-			row = null;
 			return cell;
 		}
 
@@ -305,8 +294,6 @@ namespace ValsaRix
 					MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error");
 				}
 			}
-			row = null;
-			cell = null;
 		}
 
 		/// <summary>

@@ -1,13 +1,10 @@
 using System.Collections.Generic;
 using System.Data;
 using System.IO;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using NPOI.SS.Formula;
 using NPOI.SS.UserModel;
 using NPOI.SS.Util;
 using NPOI.XSSF.UserModel;
-using static Microsoft.VisualBasic.Strings;
 namespace ValsaRix
 {
 	/// <summary>
@@ -33,8 +30,7 @@ namespace ValsaRix
 				int RowCount = 0;
 				//Header Cell Style
 				XSSFCellStyle HeaderStyle = (XSSFCellStyle)Workbook.CreateCellStyle();
-				// Fill colours are indexed palette entries.
-				HeaderStyle.FillForegroundColor = 44;
+				HeaderStyle.FillForegroundColor = IndexedColors.PaleBlue.Index;
 				HeaderStyle.FillPattern = FillPattern.SolidForeground;
 				HeaderStyle.Alignment = HorizontalAlignment.Center;
 				HeaderStyle.VerticalAlignment = VerticalAlignment.Center;
@@ -48,8 +44,7 @@ namespace ValsaRix
 				RowCount++;
 				//Add Headers to first row
 
-				int loopTo = dt.Columns.Count - 1;
-				for (int col = 0; col <= loopTo; col++)
+				for (int col = 0; col < dt.Columns.Count; col++)
 				{
 					DataColumn column = dt.Columns[col];
 					ICell headercell = HeaderRow.CreateCell(column.Ordinal);
@@ -70,7 +65,7 @@ namespace ValsaRix
 
 				//Footer Style
 				XSSFCellStyle FooterStyle = (XSSFCellStyle)Workbook.CreateCellStyle();
-				FooterStyle.FillForegroundColor = 22;
+				FooterStyle.FillForegroundColor = IndexedColors.Grey25Percent.Index;
 				FooterStyle.FillPattern = FillPattern.SolidForeground;
 				FooterStyle.Alignment = HorizontalAlignment.Center;
 				FooterStyle.VerticalAlignment = VerticalAlignment.Center;
@@ -81,8 +76,7 @@ namespace ValsaRix
 
 				// RowCount is the sheet-row offset: the header plus every extra link row added so
 				// far, so later tables rows shift down.
-				int loopTo1 = dt.Rows.Count - 1;
-				for (int drow = 0; drow <= loopTo1; drow++)
+				for (int drow = 0; drow < dt.Rows.Count; drow++)
 				{
 					//Create a row for each datatable row
 
@@ -91,15 +85,14 @@ namespace ValsaRix
 					int MaxRowIndex = RowIndex;
 
 					//Filling all Cells in rows
-					int loopTo2 = dt.Columns.Count - 1;
-					for (int dcol = 0; dcol <= loopTo2; dcol++)
+					for (int dcol = 0; dcol < dt.Columns.Count; dcol++)
 					{
 						DataColumn column = dt.Columns[dcol];
 						var cell = DataRow.CreateCell(column.Ordinal);
 						cell.CellStyle = CellStyle;
 
 						//If it is the Hyperlinks field, which should be added to sheet
-						if (Operators.CompareString(dt.Columns[dcol].ColumnName, ListLinksHeader, false) == 0)
+						if (dt.Columns[dcol].ColumnName == ListLinksHeader)
 						{
 							// Paths that do not exist on disk are skipped without a row, and if
 							// even the first path is missing, the cell stays typed Formula with no
@@ -109,8 +102,7 @@ namespace ValsaRix
 							if (HyperlinkList != null && HyperlinkList.Count > 0)
 							{
 								cell.SetCellType(CellType.Formula);
-								int loopTo3 = HyperlinkList.Count - 1;
-								for (int i = 0; i <= loopTo3; i++)
+								for (int i = 0; i < HyperlinkList.Count; i++)
 								{
 									string s = HyperlinkList[i];
 									if (File.Exists(s))
@@ -120,7 +112,7 @@ namespace ValsaRix
 										{
 											// The link text is only the file name, while the
 											// target is the full path.
-											cell.SetCellFormula("HYPERLINK(" + '\u0022' + s + '\u0022' + "," + '\u0022' + Hyperlinkname + '\u0022' + ")");
+											cell.SetCellFormula("HYPERLINK(\"" + s + "\",\"" + Hyperlinkname + "\")");
 										}
 										else
 										{
@@ -131,7 +123,7 @@ namespace ValsaRix
 											// blank but bordered.
 											IRow NewRow = Sheet.CreateRow(drow + RowCount);
 											MaxRowIndex++;
-											string hyperlink = "HYPERLINK(" + '\u0022' + s + '\u0022' + "," + '\u0022' + Hyperlinkname + '\u0022' + ")";
+											string hyperlink = "HYPERLINK(\"" + s + "\",\"" + Hyperlinkname + "\")";
 											for (int ncol = 0; ncol <= dt.Columns.Count - 1; ncol++)
 											{
 												ICell Newcell = NewRow.CreateCell(ncol);
@@ -173,7 +165,7 @@ namespace ValsaRix
 						//merging cells from RowIndex To MaxRowIndex
 						for (int mdcol = 0; mdcol <= dt.Columns.Count - 1; mdcol++)
 						{
-							if (Operators.CompareString(dt.Columns[mdcol].ColumnName, ListLinksHeader, false) != 0)
+							if (dt.Columns[mdcol].ColumnName != ListLinksHeader)
 							{
 								CellRangeAddress cr = new CellRangeAddress(RowIndex, MaxRowIndex, mdcol, mdcol);
 								Sheet.AddMergedRegion(cr);
