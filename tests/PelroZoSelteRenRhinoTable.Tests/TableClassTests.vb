@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 29 to 32: ComputeTable, PreviewTable, ComputedTable.Draw and reading a table back, on a
+''' ComputeTable, PreviewTable, ComputedTable.Draw and reading a table back, on a
 ''' stand-in document. The stand-in's text is 0.6 text heights wide per character, and GetWidth takes
 ''' the larger of width and height: with text height 2 "abcde" is 6 wide and one character 2.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 28: TableTools reads .csv, .xlsx and .xls files into a DataTable and lists the font names.
+''' TableTools reads .csv, .xlsx and .xls files into a DataTable and lists the font names.
 ''' The files are written here with NPOI.
 ''' </summary>
 Public Class TableToolsTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The SQL job of 001, 004 and 005: linked into the three test projects, each importing its own
+''' The SQL access of 001, 004 and 005: linked into the three test projects, each importing its own
 ''' part's SelteRen namespace.
 ''' </summary>
 Public Class SqlTests
